@@ -1,0 +1,113 @@
+Imports System.IO.StringWriter
+Imports System.Security.Cryptography
+Imports System.Data.OleDb
+Imports Excel = Microsoft.Office.Interop.Excel
+Imports System.Data.SqlClient
+Imports Newtonsoft.Json.Linq
+Imports Newtonsoft.Json
+Partial Public Class FrmSync
+    Inherits System.Windows.Forms.Form
+
+
+    ''' <summary>
+    ''' Each record is updated or inserted in its own transaction, and the sync date is stored only
+    ''' after the whole batch has been processed.
+    ''' </summary>
+    Private Sub DS_GetMasters()
+
+        Dim mdt As New DataTable
+        Dim gTrans As SqlClient.SqlTransaction
+        Dim mDr As SqlClient.SqlDataReader
+        Dim mVal As Long
+        Dim liCnt As Integer
+        Dim mFilterDt As Date
+        liCnt = 1
+
+        Application.DoEvents()
+        TimerAPI.Interval = mInterval
+        Try
+            If CheckForInternetConnection() = False Then Exit Sub
+        Catch ex As Exception
+            CreateTextFile("Errlog_DSMaster_" & mStatusCode.ToString & ".txt", ex.Message)
+        End Try
+
+        Try
+
+            mDr = gda.GetRecords("select Dt1 from modulename where mCaption='LastSyncDtMaster'")
+            If mDr.HasRows Then
+                mDr.Read()
+                mFilterDt = Format(mDr("Dt1"), "dd-MMM-yyyy")
+            Else
+                ' With no stored sync date, this fixed start date is sent, so every record changed
+                ' since then is requested.
+                mFilterDt = "01-Apr-2016"
+            End If
+
+            mDr.Close()
+            Dim mjSON As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & mFilterDt & """}"
+            mStrResponse = methodRequest(mUrlDSGetMaster, mjSON, "POST")
+            If CheckStatusErr() = True Then
+                CreateTextFile("Errlog_DSMaster_" & mStatusCode.ToString & ".txt", mStrResponse)
+                Exit Sub
+            End If
+
+
+            mjobj = JObject.Parse(mStrResponse)
+
+            mjArr = mjobj.GetValue("DS_getmasterResult")
+
+            If Not (mStrResponse Is Nothing) And (mjArr.Count) > 0 And (mStatusCode >= 200) And (mStatusCode < 300) Then
+                ' This first report passes the record count, not a percentage.
+                BackgroundWorker1.ReportProgress(mjArr.Count)
+                mdt = JsonConvert.DeserializeObject(Of DataTable)(mjArr.ToString())
+                For Each row As DataRow In mdt.Rows
+                    ' With 3 records, the Double result rounds to 33, 67 and 100.
+                    Dim intPerc As Integer = ((100 / mjArr.Count) * liCnt)
+                    BackgroundWorker1.ReportProgress(intPerc)
+
+                    Try
+                        If db.State = ConnectionState.Closed Then Connect()
+                        gTrans = db.BeginTransaction
+                        ' Rows are matched on Altercode plus Slcd, and doubled apostrophes keep
+                        ' quoted names inside their SQL literals.
+                        mDr = gda.GetRecords("select * from master with (nolock) where altercode='" & row("Altercode").ToString.Replace("'", "''") & "' and slcd ='" & row("Slcd").ToString.Replace("'", "''") & "'", gTrans)
+                        If mDr.HasRows = True Then
+                            mStrsql = "update Master set Name = '" & row("Name").ToString.Replace("'", "''") & "',IGST=" & SqlNumber(row("IGST")) & ",CGST=" & SqlNumber(row("CGST")) & ",SGST=" & SqlNumber(row("SGST")) & ",TrimName='" & row("TrimName").ToString.Replace("'", "''") & "' where altercode = '" & row("Altercode").ToString.Replace("'", "''") & "' and slcd='" & row("Slcd").ToString.Replace("'", "''") & "'"
+                        Else
+                            ' The new Code is one above the current maximum, or 1 when the table
+                            ' is empty, and it is read within the same transaction.
+                            mVal = gda.GetRecordsCount("select isnull(max(code),0) + 1 from master", gTrans)
+                            mStrsql = "Insert into Master (Code,Name,Altercode,Slcd,IGST,CGST,SGST,TrimName) values( " & mVal & ",'" & row("Name").ToString.Replace("'", "''") & "','" & row("Altercode").ToString.Replace("'", "''") & "','" & row("Slcd").ToString.Replace("'", "''") & "'," & SqlNumber(row("IGST")) & "," & SqlNumber(row("CGST")) & "," & SqlNumber(row("SGST")) & ",'" & row("TrimName").ToString.Replace("'", "''") & "')"
+                        End If
+                        mDr.Close()
+                        gda.InsertUpdateDeleteRecord(mStrsql, gTrans)
+                        ' A row that fails is rolled back and logged, and the remaining rows still
+                        ' run.
+                        gTrans.Commit()
+
+                    Catch ex As Exception
+                        If IsDBNull(gTrans) = False Then
+                            gTrans.Rollback()
+                            CreateTextFile("Errlog_DSMaster_" & mStatusCode.ToString & ".txt", ex.Message)
+                        End If
+                    End Try
+                    ' The counter advances for failed rows too, so progress still reaches 100.
+                    liCnt += 1
+                Next
+                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtMaster'")
+                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtMaster','" & Format(Now(), "dd-MMM-yyyy") & "')")
+            End If
+
+        Catch ex As Exception
+            CreateTextFile("Errlog_DSMaster_" & mStatusCode.ToString & ".txt", ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Invariant culture keeps "." as the decimal mark, so 2.5 becomes "2.5" rather than "2,5". A
+    ''' DBNull value throws and fails that row.
+    ''' </summary>
+    Private Function SqlNumber(ByVal value As Object) As String
+        Return Convert.ToDecimal(value, System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture)
+    End Function
+End Class
