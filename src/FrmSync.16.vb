@@ -154,10 +154,6 @@ Partial Public Class FrmSync
     End Sub
 #End Region
 
-    Private Function SqlText(ByVal value As String) As String
-        Return Replace(value, "'", "''")
-    End Function
-
     Private Sub AddParam(ByVal cmd As SqlCommand, ByVal name As String, ByVal value As Object)
         ' A parameter whose value is Nothing counts as not supplied, so an empty string is sent
         ' and the column gets '' rather than NULL.

@@ -212,7 +212,7 @@ SkipESMSync:
                                     WS_GetIC()
                                     WS_GetTemperature()
                                     WS_GetSalt()
-                                    WS_GetItem()
+                                    RET_GetItem()
                                     If lReconToSkip.Contains("#BGL") Then
                                         WS_GetBalanceSheetGrp()
                                     End If

@@ -5,14 +5,6 @@ Partial Public Class FrmSync
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Doubles each single quote so the text can sit inside a quoted SQL literal, e.g. O'Neil
-    ''' becomes O''Neil. DBNull gives empty text; Nothing throws.
-    ''' </summary>
-    Private Function SqlText(ByVal value As Object) As String
-        Return value.ToString.Replace("'", "''")
-    End Function
-
-    ''' <summary>
     ''' Returns the text unquoted when IsNumeric accepts it, otherwise the bare keyword NULL. For
     ''' example "12.5" gives 12.5, and "abc" or DBNull gives NULL.
     ''' </summary>

@@ -10,6 +10,92 @@ Partial Public Class FrmSync
 
 
     ''' <summary>
+    ''' Companies are matched and inserted under their head-office Code, which DS_GetItem writes
+    ''' into item.Compcode. Each record runs in its own transaction, and the sync date is stored
+    ''' after the whole batch.
+    ''' </summary>
+    Private Sub DS_GetCompany()
+
+        Dim mdt As New DataTable
+        Dim gTrans As SqlClient.SqlTransaction
+        Dim mDr As SqlClient.SqlDataReader
+        Dim liCnt As Integer
+        Dim mFilterDt As Date
+        Dim lCols() As String = Split("Altercode,Name,Shortname,Address,Address1,Address2,Telephone,Telephone1,Ptax,Psc,ContactPerson1,ContactPerson2,Contact1Mobile,Contact2Mobile,Email,Status,Expiry,Dori,Generic,SCDis,Ssc,Stax,Addsc,TrimName,InvPrintOrder,FDisP,VAT,Inclusive,SaleDisOnTR,SeriesLock,BrExpLock,MTag,MinGP,RateDiffCNdt,PwdProtect,LockAIOCD,LockIMS,Dis,DisFM,CompGroup,LockBilling,Gdn,Website,SyncIdMod,SyncNo,SyncTag", ",")
+        liCnt = 1
+
+        Application.DoEvents()
+        TimerAPI.Interval = mInterval
+        Try
+            If CheckForInternetConnection() = False Then Exit Sub
+        Catch ex As Exception
+            CreateTextFile("Errlog_DSCompany_" & mStatusCode.ToString & ".txt", ex.Message)
+        End Try
+
+        Try
+
+            mDr = gda.GetRecords("select Dt1 from modulename where mCaption='LastSyncDtCompany'")
+            If mDr.HasRows Then
+                mDr.Read()
+                mFilterDt = Format(mDr("Dt1"), "dd-MMM-yyyy")
+            Else
+                mFilterDt = "01-Apr-2016"
+            End If
+
+            mDr.Close()
+            Dim mjSON As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & mFilterDt & """}"
+            mStrResponse = methodRequest(mUrlDSGetCompany, mjSON, "POST")
+            If CheckStatusErr() = True Then
+                CreateTextFile("Errlog_DSCompany_" & mStatusCode.ToString & ".txt", mStrResponse)
+                Exit Sub
+            End If
+
+            mjobj = JObject.Parse(mStrResponse)
+            mjArr = mjobj.GetValue("DS_getcompanyResult")
+
+            If Not (mStrResponse Is Nothing) And (mjArr.Count) > 0 And (mStatusCode >= 200) And (mStatusCode < 300) Then
+                BackgroundWorker1.ReportProgress(mjArr.Count)
+                mdt = JsonConvert.DeserializeObject(Of DataTable)(mjArr.ToString())
+                For Each row As DataRow In mdt.Rows
+                    BackgroundWorker1.ReportProgress((100 / mjArr.Count) * liCnt)
+
+                    Try
+                        If db.State = ConnectionState.Closed Then Connect()
+                        gTrans = db.BeginTransaction
+                        ' @p0 is the Code, @p1 on the columns of lCols in their order.
+                        Dim lValues(lCols.Length) As Object
+                        lValues(0) = row("Code")
+                        For n As Integer = 0 To lCols.Length - 1
+                            lValues(n + 1) = If(mdt.Columns.Contains(lCols(n)), row(lCols(n)), Nothing)
+                        Next
+                        If NewCommand("select count(*) from company with (nolock) where code=@p0", gTrans, lValues(0)).ExecuteScalar() > 0 Then
+                            ' An update clears SyncTag, as RET_GetCompany does.
+                            lValues(lCols.Length) = ""
+                            mStrsql = "update Company set " & String.Join(",", lCols.Select(Function(c, n) c & "=@p" & (n + 1))) & " where Code=@p0"
+                        Else
+                            mStrsql = "Insert into Company (Code," & String.Join(",", lCols) & ") values(@p0," & String.Join(",", lCols.Select(Function(c, n) "@p" & (n + 1))) & ")"
+                        End If
+                        NewCommand(mStrsql, gTrans, lValues).ExecuteNonQuery()
+                        gTrans.Commit()
+
+                    Catch ex As Exception
+                        If IsDBNull(gTrans) = False Then
+                            gTrans.Rollback()
+                            CreateTextFile("Errlog_DSCompany_" & mStatusCode.ToString & ".txt", ex.Message)
+                        End If
+                    End Try
+                    liCnt += 1
+                Next
+                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompany'")
+                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompany','" & Format(Now(), "dd-MMM-yyyy") & "')")
+            End If
+
+        Catch ex As Exception
+            CreateTextFile("Errlog_DSCompany_" & mStatusCode.ToString & ".txt", ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Each record is updated or inserted in its own transaction, and the sync date is stored only
     ''' after the whole batch has been processed.
     ''' </summary>
@@ -103,11 +189,4 @@ Partial Public Class FrmSync
         End Try
     End Sub
 
-    ''' <summary>
-    ''' Invariant culture keeps "." as the decimal mark, so 2.5 becomes "2.5" rather than "2,5". A
-    ''' DBNull value throws and fails that row.
-    ''' </summary>
-    Private Function SqlNumber(ByVal value As Object) As String
-        Return Convert.ToDecimal(value, System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture)
-    End Function
 End Class
