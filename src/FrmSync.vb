@@ -219,6 +219,9 @@ Partial Public Class FrmSync
     Private mUrlESMGetAcmExtra As String = ""
     Private mUrlESMGetAcm As String = ""
     Private mUrlESMGetGroupMst As String = ""
+    Private mUrlESMGetUsers As String = ""
+    Private mUrlESMGetSecurity As String = ""
+    Private mUrlESMGetSecurityLevel As String = ""
 
     Private mBranchcode As String = String.Empty
     Private mjobj As JObject
@@ -351,11 +354,11 @@ Partial Public Class FrmSync
 
         If gLocal = "L" And gIP <> "" Then
             murl = "https://" & gIP & "/V1OnlineSyncService/V1OnlineSyncService.svc/"
+            mUrlEsm = "https://" & gIP & "/ESMSyncService/V1OnlineSyncService.svc/"
         Else
             murl = "https://203.0.113.10/V1OnlineSyncService/V1OnlineSyncService.svc/"
+            mUrlEsm = "https://203.0.113.10/ESMSyncService/V1OnlineSyncService.svc/"
         End If
-
-        mUrlEsm = "https://203.0.113.10/ESMSyncService/V1OnlineSyncService.svc/"
 
         mUrlBranchGetItem = murl & "branchgetitems"
 
@@ -418,6 +421,12 @@ Partial Public Class FrmSync
         mUrlESMGetAcmExtra = mUrlEsm & "ESM_getacmextra"
 
         mUrlESMGetGroupMst = mUrlEsm & "ESM_getgroupmst"
+
+        mUrlESMGetUsers = mUrlEsm & "ESM_getusers"
+
+        mUrlESMGetSecurity = mUrlEsm & "ESM_getsecurity"
+
+        mUrlESMGetSecurityLevel = mUrlEsm & "ESM_getsecuritylevel"
 
         Switch(True)
         ShowNotify("Connection Established for Synchronization ! ")
