@@ -103,7 +103,7 @@ Partial Public Class FrmSync
                             gda.InsertUpdateDeleteRecord("update item set mrp=" & dRow.Item("Mrp") & " where MatchedCodes=" & dRow.Item("Code"), stTran)
 
                             If dRow.Item("PresReq").ToString = "Y" Then
-                                gda.InsertUpdateDeleteRecord("update fifo set srate=" & dRow.Item("Srate") & " where itemc=" & dRow.Item("Code") & " and bqty <> 0", stTran)
+                                gda.InsertUpdateDeleteRecord("update fifo set srate=" & dRow.Item("Srate") & " where itemc in (select code from item where MatchedCodes=" & dRow.Item("Code") & ") and bqty <> 0", stTran)
                             End If
                         Else
 

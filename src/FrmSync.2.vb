@@ -83,6 +83,8 @@ Partial Public Class FrmSync
         ' Nothing in this method turns the timer back on.
         TimerAPI.Enabled = False
         Try
+            ' Each run starts from the first database; the Finally below closed the last one.
+            gDBaseName = gDbNameArray(1)
             For Each pDbName As String In gDbNameArray
                 ' The first database name is never processed. The second uses the connection
                 ' already open. From the third on, the open connection is closed and gDBaseName is
@@ -95,8 +97,16 @@ Partial Public Class FrmSync
                         db.Close()
                         gDBaseName = pDbName.ToString
                     End If
-                    ' The loop variables are set only before the loop. A value found for one
-                    ' database carries into the next when that database lacks the row.
+                    ' Each database's pass starts from its own values, so none carries into
+                    ' the next when that database lacks the row.
+                    lESMSyncSettings = ""
+                    lReconToSkip = ""
+                    pType = ""
+                    lOutBransync = ""
+                    lSyncName = ""
+                    lOutBranch = False
+                    lESMGrp = False
+                    mBranchcode = ""
                     dr1 = gda.GetRecords("select * from TPSettings where TPName = 'WEBSYNC'")
                     If dr1.HasRows Then
                         dr1.Read()
@@ -120,9 +130,8 @@ Partial Public Class FrmSync
                         pType = dr1.Item("Ptype")
                         ' A NULL AdminPanelCode becomes 0, which keeps the ESM pulls below off.
                         gAdminPanelCode = IIf(IsDBNull(dr1.Item("AdminPanelCode")), 0, dr1.Item("AdminPanelCode"))
-                        ' mBranchcode is a form field, so a code taken from CENTRALSALEUNIT or an
-                        ' earlier database is kept. The control table only fills it when it is
-                        ' still empty, and never for RET.
+                        ' A code taken from CENTRALSALEUNIT is kept. The control table only
+                        ' fills it when it is still empty, and never for RET.
                         If mBranchcode = "" And pType <> "RET" Then mBranchcode = dr1.Item("branchcode")
                     End If
                     dr1.Close()
@@ -165,6 +174,7 @@ Partial Public Class FrmSync
                             If gESMCode.ToUpper <> lESMSyncSettings Then
                                 CreateTextFile("Errlog_InvalidESMName.txt", dr1.Item("mValue").ToString + " " + gESMCode)
                                 gESMCode = ""
+                                dr1.Close()
                                 GoTo SkipESMSync
                             End If
                         End If
@@ -173,7 +183,11 @@ Partial Public Class FrmSync
                         ' above 10.
                         If CInt(gAdminPanelCode) > 10 Then
                             ESM_GetAcm()
+                            ESM_GetAcmExtra()
                             ESM_GetGroupMst()
+                            ESM_GetUsers()
+                            ESM_GetSecurity()
+                            ESM_GetSecurityLevel()
                         End If
                     End If
 SkipESMSync:
@@ -202,6 +216,7 @@ SkipESMSync:
                             GetAcm()
                             GetAcmExtra()
                             GetCompList()
+                            GetFifo()
                         Else
                             ' WS and RET pulls need the ESWEBITEMSYNC flag to be "U".
                             If lOutBransync = "U" Then
@@ -408,9 +423,8 @@ SkipESMSync:
                         End If
                         ' with (nolock) reads without taking shared locks, inside the open
                         ' transaction.
-                        dr1 = gda.GetRecords("select * from complist with (nolock) where acno=" & lAcno, mSqltransN)
-                        ' Presence is tested on acno alone, while the update then narrows to this
-                        ' Compcode.
+                        dr1 = gda.GetRecords("select * from complist with (nolock) where acno=" & lAcno & " and Compcode=" & mCompList.CompCode, mSqltransN)
+                        ' Presence is tested on acno and Compcode, as the update narrows to both.
                         If dr1.HasRows Then
                             mStrsql = "update complist set Synctag = '',Rating='" & Replace(mCompList.Rating, "'", "''") & "',Dori='" & Replace(mCompList.Dori, "'", "''") & "',PO='" & Replace(mCompList.PO, "'", "''") & "',POTemp='" & Replace(mCompList.POTemp, "'", "''") & "' where acno=" & lAcno & " and Compcode=" & mCompList.CompCode
                             ' The reader is closed before the write, because a connection without

@@ -144,7 +144,6 @@ Partial Public Class FrmSync
                             CreateTextFile("Errlog_ESMAcm_" + mStatusCode.ToString + ".txt", ex.Message)
                         End If
                     End Try
-                    i += 1
                 Next i
                 ' The date is replaced only after the loop ends, even when single records failed
                 ' and were logged. Delete then insert leaves one row for this caption.
@@ -194,9 +193,9 @@ Partial Public Class FrmSync
                     Try
                         If db.State = ConnectionState.Closed Then Connect()
                         tran = db.BeginTransaction
-                        ' The local account is found by CentralCode and slcd. With no match,
-                        ' nothing is written for that record.
-                        rdr = gda.GetRecords("select * from Acm with (nolock) where CentralCode='" & SqlText(row("Code")) & "' and slcd='" & SqlText(row("Slcd")) & "'", tran)
+                        ' The local account is found by CentralCode and slcd in AcmExtra, where
+                        ' ESM_GetAcm stores it. With no match, nothing is written for that record.
+                        rdr = gda.GetRecords("select * from AcmExtra with (nolock) where CentralCode='" & SqlText(row("Code")) & "' and slcd='" & SqlText(row("Slcd")) & "'", tran)
                         mStrsql = ""
                         If rdr.HasRows Then
                             rdr.Read()

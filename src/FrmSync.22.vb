@@ -70,7 +70,7 @@ Partial Public Class FrmSync
             ' The request body is built by concatenation, so lDt1 is turned into text with the
             ' machine's current date format.
             lData = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & lDt1 & """}"
-            mStrResponse = methodRequest(mUrlESMGetGroupMst, lData, "POST")
+            mStrResponse = methodRequest(mUrlESMGetUsers, lData, "POST")
             ' On an error from CheckStatusErr, the raw response is logged and the method returns
             ' before any table or sync date is touched.
             If CheckStatusErr() Then
@@ -213,7 +213,7 @@ Partial Public Class FrmSync
             End If
             lDrI.Close()
             lData = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & lDt1 & """}"
-            mStrResponse = methodRequest(mUrlESMGetGroupMst, lData, "POST")
+            mStrResponse = methodRequest(mUrlESMGetSecurity, lData, "POST")
             If CheckStatusErr() Then
                 CreateTextFile("Errlog_ESMSecur_" & mStatusCode.ToString & ".txt", mStrResponse)
                 Return
@@ -310,7 +310,7 @@ Partial Public Class FrmSync
             End If
             lDrI.Close()
             lData = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & lDt1 & """}"
-            mStrResponse = methodRequest(mUrlESMGetGroupMst, lData, "POST")
+            mStrResponse = methodRequest(mUrlESMGetSecurityLevel, lData, "POST")
             If CheckStatusErr() Then
                 CreateTextFile("Errlog_ESMSecur_" & mStatusCode.ToString & ".txt", mStrResponse)
                 Return

@@ -64,7 +64,7 @@ Partial Public Class FrmSync
                     mcAcmExtra.CCAltercode = CStr(mjobj("branchgetacmextraResult")(i)("CCAltercode"))
                     mcAcmExtra.BankChg = CDbl(mjobj("branchgetacmextraResult")(i)("BankChg"))
                     mcAcmExtra.ReOrderDays = CInt(mjobj("branchgetacmextraResult")(i)("ReOrderDays"))
-                    mcAcmExtra.GSTType = CStr(mjobj("branchgetacmextraResult")(i)("GSTtype"))
+                    mcAcmExtra.GSTType = CStr(mjobj("branchgetacmextraResult")(i)("GSTType"))
 
                     Try
                         If db.State = ConnectionState.Closed Then

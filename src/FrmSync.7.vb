@@ -81,6 +81,7 @@ Partial Public Class FrmSync
                     mCompany.PwdProtect = mjobj("branchgetcompanyResult")(i)("PwdProtect")
                     mCompany.LockAIOCD = mjobj("branchgetcompanyResult")(i)("LockAIOCD")
                     mCompany.LockIMS = mjobj("branchgetcompanyResult")(i)("LockIMS")
+                    mCompany.Dis = mjobj("branchgetcompanyResult")(i)("Dis")
                     mCompany.DisFM = mjobj("branchgetcompanyResult")(i)("DisFM")
                     mCompany.CompGroup = mjobj("branchgetcompanyResult")(i)("CompGroup")
                     mCompany.LockBilling = mjobj("branchgetcompanyResult")(i)("LockBilling")

@@ -182,8 +182,6 @@ Partial Public Class FrmSync
 
                         If mCmd IsNot Nothing Then
                             mCmd.ExecuteNonQuery()
-                        Else
-                            gda.InsertUpdateDeleteRecord(mStrsql, mLocTrans)
                         End If
                         mLocTrans.Commit()
                     Catch ex As Exception
