@@ -11,7 +11,7 @@ port() { (exec 3<>/dev/tcp/127.0.0.1/$1) 2>/dev/null; }
 bg() { nohup "${@:2}" >"$S/$1.log" 2>&1 & echo $! >"$S/$1.pid"; }
 case "$1" in
 start)
-  "$0" stop
+  bash services.sh stop
   for p in SqlServer HeadOffice; do
     [ -f $p/$p.vbproj ] || continue
     dotnet build -c Release -nologo -v q -o "$S/bin/$p" $p/$p.vbproj >"$S/build-$p.log" 2>&1 || { cat "$S/build-$p.log"; exit 1; }
