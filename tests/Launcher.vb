@@ -44,12 +44,12 @@ Public Module Launcher
                 Select Case parts(0)
                     Case "sync"
                         Dim worker As ComponentModel.BackgroundWorker = Member(form, "BackgroundWorker1")
-                        form.Invoke(Sub() Member(form, "btnSync").PerformClick())
+                        Click(form, "btnSync")
                         Do While worker.IsBusy
                             Thread.Sleep(100)
                         Loop
                     Case "click"
-                        form.Invoke(Sub() Member(form, arg).PerformClick())
+                        Click(form, arg)
                     Case "activate"
                         form.Invoke(Sub() form.GetType().GetMethod("OnActivated", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {EventArgs.Empty}))
                     Case "trayopen"
@@ -59,6 +59,9 @@ Public Module Launcher
                     Case "stop"
                         form.ProgramStop(arg)
                 End Select
+                ' Window state changes come back from the X server a little later.
+                Thread.Sleep(1000)
+                form.Invoke(Sub() Application.DoEvents())
                 form.Invoke(Sub() Console.WriteLine(String.Join("|", form.Visible, Member(form, "lblGreen").Visible, Member(form, "lblRed").Visible, Member(form, "Label2").Text, Member(form, "TimerAPI").Enabled, Member(form, "NotifyIconAPI").Visible)))
             Catch ex As Exception
                 Console.WriteLine("error " & ex.Message)
@@ -78,6 +81,11 @@ Public Module Launcher
             Thread.Sleep(100)
         Loop
     End Function
+
+    ''' <summary>A click on the button, as the mouse gives it, whether or not the form is shown.</summary>
+    Private Sub Click(ByVal form As Form, ByVal button As String)
+        form.Invoke(Sub() GetType(Button).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Member(form, button), {EventArgs.Empty}))
+    End Sub
 
     Public Function Member(ByVal target As Object, ByVal name As String) As Object
         Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
