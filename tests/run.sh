@@ -15,8 +15,12 @@ DISPLAY=:92 openbox >/dev/null 2>&1 & WM=$!
 trap 'bash stubs/services.sh stop; kill $WM $X1 $X2' EXIT
 bash stubs/services.sh start
 failed=0
+out=$STUB_STATE/test-output.txt
+: >"$out"
 for class in $(grep -ho "^Public Class [A-Za-z]*Tests" tests/*.vb | cut -d' ' -f3); do
   display=:91; [ $class = WindowTests ] && display=:92
-  DISPLAY=$display dotnet test tests/BranchSyncFromHO.Tests.vbproj --no-build --filter "FullyQualifiedName~.$class." || failed=1
+  DISPLAY=$display dotnet test tests/BranchSyncFromHO.Tests.vbproj --no-build --filter "FullyQualifiedName~.$class." >>"$out" 2>&1 || failed=1
 done
+grep -v warning "$out"
+sed -n 's/.*Failed: *\([0-9]*\), Passed: *\([0-9]*\),.*/\1 \2/p' "$out" | awk '{f+=$1; p+=$2} END {print p " passed, " f " failed"}'
 exit $failed

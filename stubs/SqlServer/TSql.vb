@@ -6,7 +6,7 @@ Imports System.Text.RegularExpressions
 
 Module TSql
     Const RX As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
-    ReadOnly DateForms As String() = {"d-MMM-yyyy", "d-MMM-yy", "M/d/yyyy H:mm:ss", "M/d/yyyy h:mm:ss tt"}
+    ReadOnly DateForms As String() = {"d-MMM-yyyy", "d-MMM-yy", "M/d/yyyy H:mm:ss", "M/d/yyyy h:mm:ss tt", "M/d/yyyy"}
 
     ' The MariaDB statements of a batch, each with whether its DONE carries a row count.
     Function Translate(text As String, ps As Dictionary(Of String, Object)) As List(Of (String, Boolean))
@@ -92,7 +92,8 @@ Module TSql
             s = Regex.Replace(s, ChrW(1) & "(\d+)" & ChrW(2), Function(x) If(lits(CInt(x.Groups(1).Value)) = "''", "cast('' as char(255))", x.Value))
         End If
         ' update a set ... from T a [joins] [where ...] -> update T a [joins] set ... [where ...]
-        m = Regex.Match(s, "^update\s+\w+\s+set\s+(.*?)\s+from\s+(\w+(?:\s+(?!(?:inner|left|right|join|where)\b)\w+)?)(.*?)(\s+where\s.*)?$", RX)
+        ' (a from after a where, as in a subquery, is no update-from)
+        m = Regex.Match(s, "^update\s+\w+\s+set\s+((?:(?!\bwhere\b).)*?)\s+from\s+(\w+(?:\s+(?!(?:inner|left|right|join|where)\b)\w+)?)(.*?)(\s+where\s.*)?$", RX)
         If m.Success Then s = "update " & m.Groups(2).Value & m.Groups(3).Value & " set " & m.Groups(1).Value & m.Groups(4).Value
         ' alter table T add A ..., B ... -> add (A ..., B ...)
         m = Regex.Match(s, "^(alter\s+table\s+\S+\s+add)\s+([^(].*)$", RX)
