@@ -22,13 +22,8 @@ Public Class DsPullTests
         Return New With {.Slcd = slcd, .CodeChar = code, .Qty1 = 1, .Rate1 = rate1, .Qty2 = 0, .Rate2 = 0.0, .Qty3 = 0, .Rate3 = 0.0, .Periodic = "N", .Datefrom = "", .Dateto = "", .SyncTag = ""}
     End Function
 
-    ' The first column of each row, joined by "|".
-    Private Shared Function Lines(ByVal db As String, ByVal sql As String) As String
-        Return String.Join("|", Rows(db, sql).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()))
-    End Function
-
     Private Shared Function RateRows(ByVal db As String) As String
-        Return Lines(db, "select concat(Slcd, ' ', Itemc, ' ', Rate1) from partyrates order by Slcd, Itemc")
+        Return Joined(db, "select concat(Slcd, ' ', Itemc, ' ', Rate1) from partyrates order by Slcd, Itemc", "|")
     End Function
 
     Private Shared Sub NewDsDb(ByVal db As String)
@@ -99,8 +94,8 @@ Public Class DsPullTests
         WriteStore(New With {.DS_getcompany = {New With {.Code = 10, .Name = "New", .SyncTag = "S"}}, .DS_getitems = {HoItem(50, "New", 12.5, "Y")}})
         SyncOnce()
         Assert.Equal("1 New ", Scalar("DsPullUpd", "select concat(count(*), ' ', max(Name), ' ', max(SyncTag)) from company"))
-        Assert.Equal("1 New 12.5|50 Other ", Lines("DsPullUpd", "select concat(Code, ' ', Name, ' ', isnull(Srate, '')) from item order by Code"))
+        Assert.Equal("1 New 12.5|50 Other ", Joined("DsPullUpd", "select concat(Code, ' ', Name, ' ', isnull(Srate, '')) from item order by Code", "|"))
         ' Only item 1's batches in stock get the rate.
-        Assert.Equal("A 12.5|B 1|C 1", Lines("DsPullUpd", "select concat(Batch, ' ', Srate) from fifo order by Batch"))
+        Assert.Equal("A 12.5|B 1|C 1", Joined("DsPullUpd", "select concat(Batch, ' ', Srate) from fifo order by Batch", "|"))
     End Sub
 End Class

@@ -28,10 +28,6 @@ Public Class EsmPullTests
         Exec(dbName, "insert into modulename (mCaption, mValue) values ('ESMEMBER', @p0)", member)
     End Sub
 
-    Private Shared Function Column(ByVal dbName As String, ByVal sql As String) As String
-        Return String.Join(",", Rows(dbName, sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("/", r.ItemArray)))
-    End Function
-
     <Fact>
     Public Sub PullsAccountsExtrasGroupsUsersSecurityAndLevels()
         NewEsmDb("EsmPullJob", "EsmShop", "esm1")
@@ -44,12 +40,12 @@ Public Class EsmPullTests
             .ESM_getsecuritylevel = {New With {.Code = "S1", .UserName = "ANN", .Days = "", .Status = ""}, New With {.Code = "S2", .UserName = "BOB", .Days = "", .Status = ""}, New With {.Code = "S3", .UserName = "GONE", .Days = "", .Status = ""}}})
         WriteSettings("EsmPullJob", "EsmShop", esmCode:="ESM1")
         SyncOnce()
-        Assert.Equal("1001/A1/One,1002/A2/Two,1003/A3/Three", Column("EsmPullJob", "select Code, Altercode, Name from acm order by Code"))
-        Assert.Equal("1001/501/X1,1002/502/,1003/503/X3", Column("EsmPullJob", "select Code, CentralCode, isnull(Aadhar,'') from acmextra order by Code"))
-        Assert.Equal("7/Debtors/2", Column("EsmPullJob", "select Code, Name, Under from groupmst"))
-        Assert.Equal("ANN,BOB", Column("EsmPullJob", "select UserName from users order by UserName"))
-        Assert.Equal("S1/Sales,S2/Buys", Column("EsmPullJob", "select Code, [Desc] from security order by Code"))
-        Assert.Equal("S1/ANN,S2/BOB", Column("EsmPullJob", "select Code, UserName from securitylevel order by Code"))
+        Assert.Equal("1001/A1/One,1002/A2/Two,1003/A3/Three", Joined("EsmPullJob", "select Code, Altercode, Name from acm order by Code", ",", "/"))
+        Assert.Equal("1001/501/X1,1002/502/,1003/503/X3", Joined("EsmPullJob", "select Code, CentralCode, isnull(Aadhar,'') from acmextra order by Code", ",", "/"))
+        Assert.Equal("7/Debtors/2", Joined("EsmPullJob", "select Code, Name, Under from groupmst", ",", "/"))
+        Assert.Equal("ANN,BOB", Joined("EsmPullJob", "select UserName from users order by UserName", ",", "/"))
+        Assert.Equal("S1/Sales,S2/Buys", Joined("EsmPullJob", "select Code, [Desc] from security order by Code", ",", "/"))
+        Assert.Equal("S1/ANN,S2/BOB", Joined("EsmPullJob", "select Code, UserName from securitylevel order by Code", ",", "/"))
         Assert.False(Directory.Exists(ErrLogDir) AndAlso Directory.GetFiles(ErrLogDir).Any(), "ErrLog not empty")
     End Sub
 
@@ -62,7 +58,7 @@ Public Class EsmPullTests
         SyncOnce()
         Assert.Equal("ESM2 ESM1", ErrLog("Errlog_InvalidESMName.txt"))
         Assert.Equal(0, Scalar("EsmPullMismatch", "select count(*) from acm"))
-        Assert.Equal("5/CG", Column("EsmPullMismatch", "select Code, Name from companygroup"))
+        Assert.Equal("5/CG", Joined("EsmPullMismatch", "select Code, Name from companygroup", ",", "/"))
     End Sub
 
     <Fact>
@@ -72,6 +68,6 @@ Public Class EsmPullTests
         WriteStore(New With {.ESM_getacm = {Acm(501, "A1", "SL", "New"), Acm(502, "A1", "CL", "Cl")}})
         WriteSettings("EsmPullRules", "EsmShop", esmCode:="ESM1")
         SyncOnce()
-        Assert.Equal("57/SL/New,1001/CL/Cl", Column("EsmPullRules", "select Code, Slcd, Name from acm order by Code"))
+        Assert.Equal("57/SL/New,1001/CL/Cl", Joined("EsmPullRules", "select Code, Slcd, Name from acm order by Code", ",", "/"))
     End Sub
 End Class

@@ -53,6 +53,11 @@ Public Module Harness
         Return Rows(dbName, sql).Rows(0)(0)
     End Function
 
+    ''' <summary>The rows of a query as one text: columns joined by columnSeparator, rows by rowSeparator.</summary>
+    Public Function Joined(ByVal dbName As String, ByVal sql As String, Optional ByVal rowSeparator As String = ";", Optional ByVal columnSeparator As String = "|") As String
+        Return String.Join(rowSeparator, Rows(dbName, sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join(columnSeparator, r.ItemArray)))
+    End Function
+
     ''' <summary>The date a LastSyncDt* row of modulename holds, or Nothing.</summary>
     Public Function SyncDate(ByVal dbName As String, ByVal caption As String) As Date?
         Dim dt As DataTable = Rows(dbName, "select Dt1 from modulename where mCaption='" & caption & "'")
@@ -69,8 +74,8 @@ Public Module Harness
     End Function
 
     ''' <summary>ServerDetail.txt (and ESMDetail.txt when esmCode is given); the ErrLog folder emptied.</summary>
-    Public Sub WriteSettings(ByVal databases As String, ByVal branch As String, Optional ByVal esmCode As String = Nothing, Optional ByVal dir As String = Nothing)
-        dir = If(dir, AppDir)
+    Public Sub WriteSettings(ByVal databases As String, ByVal branch As String, Optional ByVal esmCode As String = Nothing)
+        Dim dir As String = AppDir
         File.WriteAllLines(Path.Combine(dir, "ServerDetail.txt"), {SqlServer & ";" & databases, "sa", "x", branch, "60", "L", "127.0.0.1:8443"})
         File.Delete(Path.Combine(dir, "ESMDetail.txt"))
         If esmCode IsNot Nothing Then File.WriteAllText(Path.Combine(dir, "ESMDetail.txt"), esmCode)

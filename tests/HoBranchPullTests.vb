@@ -35,10 +35,6 @@ Public Class HoBranchPullTests
     End Sub
 
     ' The rows of a query as text: fields joined by ",", rows by ";".
-    Private Shared Function Text(ByVal db As String, ByVal sql As String) As String
-        Return String.Join(";", Rows(db, sql).Rows.Cast(Of DataRow)().Select(Function(r) String.Join(",", r.ItemArray)))
-    End Function
-
     <Fact>
     Public Sub OneRunPullsAllTenParts()
         Const db As String = "HoBranchPullJob"
@@ -57,20 +53,20 @@ Public Class HoBranchPullTests
               "branchgetcomplist: [{Altercode: 'A1', CompCode: 1, Rating: 'A'}]," &
               "branchgetfifo: [{Itemc: 1, Batch: 'B1', Scm1: 2}]}")
         SyncOnce()
-        Assert.Equal("1,G1;2,G2", Text(db, "select Code, Name from companygroup order by Code"))
-        Assert.Equal("1,2.5,1;2,0,0;3,0,0", Text(db, "select Code, Dis, CompGroup from company order by Code"))
-        Assert.Equal("1,S1;2,S2", Text(db, "select Code, Name from salt order by Code"))
-        Assert.Equal("1,S1,SM,701;2,R1,AR,702", Text(db, "select Code, Altercode, Slcd, HOcode from master order by Code"))
-        Assert.Equal("1,I1;2,I2", Text(db, "select Code, Name from item order by Code"))
-        Assert.Equal("1;2", Text(db, "select Itemc from itemextra order by Itemc"))
-        Assert.Equal("1,GM1,0;2,GM2,1", Text(db, "select Code, Name, Under from groupmst order by Code"))
+        Assert.Equal("1,G1;2,G2", Joined(db, "select Code, Name from companygroup order by Code", ";", ","))
+        Assert.Equal("1,2.5,1;2,0,0;3,0,0", Joined(db, "select Code, Dis, CompGroup from company order by Code", ";", ","))
+        Assert.Equal("1,S1;2,S2", Joined(db, "select Code, Name from salt order by Code", ";", ","))
+        Assert.Equal("1,S1,SM,701;2,R1,AR,702", Joined(db, "select Code, Altercode, Slcd, HOcode from master order by Code", ";", ","))
+        Assert.Equal("1,I1;2,I2", Joined(db, "select Code, Name from item order by Code", ";", ","))
+        Assert.Equal("1;2", Joined(db, "select Itemc from itemextra order by Itemc", ";", ","))
+        Assert.Equal("1,GM1,0;2,GM2,1", Joined(db, "select Code, Name, Under from groupmst order by Code", ";", ","))
         ' A1 updated in place, its salesman now master S1 (code 1), so its Billost rows follow;
         ' A2 new with the next local code and its acmextra row, whose GSTtype GetAcmExtra writes.
-        Assert.Equal("5,A1,New,1,801;6,A2,A2,0,802", Text(db, "select Code, Altercode, Name, Sman, HOcode from acm order by Code"))
-        Assert.Equal("1,-1", Text(db, "select Sman, OsAmtSync from billost"))
-        Assert.Equal("6,SL,802,R", Text(db, "select Code, Slcd, HoCode, GSTtype from acmextra"))
-        Assert.Equal("5,1,A", Text(db, "select Acno, Compcode, Rating from complist"))
-        Assert.Equal("2,", Text(db, "select Scm1, SYNCBqty from fifo"))
+        Assert.Equal("5,A1,New,1,801;6,A2,A2,0,802", Joined(db, "select Code, Altercode, Name, Sman, HOcode from acm order by Code", ";", ","))
+        Assert.Equal("1,-1", Joined(db, "select Sman, OsAmtSync from billost", ";", ","))
+        Assert.Equal("6,SL,802,R", Joined(db, "select Code, Slcd, HoCode, GSTtype from acmextra", ";", ","))
+        Assert.Equal("5,1,A", Joined(db, "select Acno, Compcode, Rating from complist", ";", ","))
+        Assert.Equal("2,", Joined(db, "select Scm1, SYNCBqty from fifo", ";", ","))
         For Each part As String In {"DtCompGrp", "DtCompany", "DtSalt", "DtMaster", "DtItem", "DtGrpMst", "DtAcm", "CompList", "DtFifo"}
             Assert.Equal(Date.Today, SyncDate(db, "LastSync" & part).Value)
         Next
@@ -88,7 +84,7 @@ Public Class HoBranchPullTests
             Store("{branchgetcompanygrp: [{Code: 1, Name: 'Second', Updated_at: '2017-01-01'}, {Code: 2, Name: 'Second'}]}")
             p.Synchronise()
         End Using
-        Assert.Equal("1,First;2,Second", Text(db, "select Code, Name from companygroup order by Code"))
+        Assert.Equal("1,First;2,Second", Joined(db, "select Code, Name from companygroup order by Code", ";", ","))
     End Sub
 
     <Fact>
@@ -98,8 +94,8 @@ Public Class HoBranchPullTests
         ' A1's DLExpiry is out of SQL Server's date range, so its insert fails.
         Store("{branchgetacm: [{Code: 801, Altercode: 'A1', Slcd: 'SL', DLExpiry: '1700-01-01'}, {Code: 802, Altercode: 'A2', Slcd: 'SL'}]}")
         SyncOnce()
-        Assert.Equal("1,A2", Text(db, "select Code, Altercode from acm"))
-        Assert.Equal("1,802", Text(db, "select Code, HoCode from acmextra"))
+        Assert.Equal("1,A2", Joined(db, "select Code, Altercode from acm", ";", ","))
+        Assert.Equal("1,802", Joined(db, "select Code, HoCode from acmextra", ";", ","))
         Assert.Contains("overflow", ErrLog("Errlog_Acm_200.txt"))
         Assert.Equal(Date.Today, SyncDate(db, "LastSyncDtAcm").Value)
     End Sub
@@ -127,8 +123,8 @@ Public Class HoBranchPullTests
               "{Code: 903, Altercode: 'M1', Slcd: 'AR', Name: 'Area'}]," &
               "branchgetitems: [{Code: 2, Name: 'New', Srate: 20, Mrp: 30}]}")
         SyncOnce()
-        Assert.Equal("7,M1,SM,New,901;8,M2,SM,M2,902;9,M1,AR,Area,903", Text(db, "select Code, Altercode, Slcd, Name, HOcode from master order by Code"))
-        Assert.Equal("2,New,10,30", Text(db, "select Code, Name, Srate, Mrp from item"))
+        Assert.Equal("7,M1,SM,New,901;8,M2,SM,M2,902;9,M1,AR,Area,903", Joined(db, "select Code, Altercode, Slcd, Name, HOcode from master order by Code", ";", ","))
+        Assert.Equal("2,New,10,30", Joined(db, "select Code, Name, Srate, Mrp from item", ";", ","))
         Assert.Equal(0, Scalar(db, "select count(*) from itemextra"))
     End Sub
 
@@ -140,6 +136,6 @@ Public Class HoBranchPullTests
         Exec(db, "insert into complist (Acno, Compcode, Rating) values (5, 1, 'Old')")
         Store("{branchgetcomplist: [{Altercode: 'A1', CompCode: 1, Rating: 'X'}, {Altercode: 'A1', CompCode: 2, Rating: 'Y'}]}")
         SyncOnce()
-        Assert.Equal("5,1,X;5,2,Y", Text(db, "select Acno, Compcode, Rating from complist order by Compcode"))
+        Assert.Equal("5,1,X;5,2,Y", Joined(db, "select Acno, Compcode, Rating from complist order by Compcode", ";", ","))
     End Sub
 End Class

@@ -50,10 +50,6 @@ Public Module Launcher
                         Loop
                     Case "click"
                         Click(form, arg)
-                    Case "activate"
-                        form.Invoke(Sub() form.GetType().GetMethod("OnActivated", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {EventArgs.Empty}))
-                    Case "trayopen"
-                        form.Invoke(Sub() form.GetType().GetMethod("NotifyIconAPI_MouseDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {Nothing, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)}))
                     Case "trayclose"
                         form.Invoke(Sub() Member(form, "NotifyIconAPI").ContextMenu.MenuItems(0).PerformClick())
                     Case "stop"

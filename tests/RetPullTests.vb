@@ -19,10 +19,10 @@ Public Class RetPullTests
     <Fact>
     Public Sub PullsCompaniesMastersSaltsAndItems()
         Run("")
-        Assert.Equal("50|C1|Comp", WsPullTests.Line(Db, "select Code, Altercode, Name from company"))
-        Assert.Equal("11|HC|H1|12", WsPullTests.Line(Db, "select Code, Slcd, Altercode, IGST from master"))
-        Assert.Equal("5|Salt", WsPullTests.Line(Db, "select Code, Name from salt"))
-        Assert.Equal("1|900|Tab", WsPullTests.Line(Db, "select Code, MatchedCodes, Name from item"))
+        Assert.Equal("50|C1|Comp", Joined(Db, "select Code, Altercode, Name from company"))
+        Assert.Equal("11|HC|H1|12", Joined(Db, "select Code, Slcd, Altercode, IGST from master"))
+        Assert.Equal("5|Salt", Joined(Db, "select Code, Name from salt"))
+        Assert.Equal("1|900|Tab", Joined(Db, "select Code, MatchedCodes, Name from item"))
     End Sub
 
     ' Rows already holding the HO code are updated in place, not added again.
@@ -32,9 +32,9 @@ Public Class RetPullTests
             "insert into master (Code, Altercode, Name) values (11, 'OLD', 'Old');" &
             "insert into salt (Code, Name) values (5, 'Old');" &
             "insert into item (Code, MatchedCodes, Name) values (3, 900, 'Old')")
-        Assert.Equal("50|C1|Comp", WsPullTests.Line(Db, "select Code, Altercode, Name from company"))
-        Assert.Equal("11|H1|Hsn", WsPullTests.Line(Db, "select Code, Altercode, Name from master"))
-        Assert.Equal("5|Salt", WsPullTests.Line(Db, "select Code, Name from salt"))
-        Assert.Equal("3|900|Tab", WsPullTests.Line(Db, "select Code, MatchedCodes, Name from item"))
+        Assert.Equal("50|C1|Comp", Joined(Db, "select Code, Altercode, Name from company"))
+        Assert.Equal("11|H1|Hsn", Joined(Db, "select Code, Altercode, Name from master"))
+        Assert.Equal("5|Salt", Joined(Db, "select Code, Name from salt"))
+        Assert.Equal("3|900|Tab", Joined(Db, "select Code, MatchedCodes, Name from item"))
     End Sub
 End Class

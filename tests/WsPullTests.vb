@@ -39,13 +39,13 @@ Public Class WsPullTests
             .WS_getsl_gl = {New With {.Code = 77, .Altercode = "A1", .Slcd = "SL", .Name = "Acc", .Groupcode = "BG1", .DLExpiry = "2020-01-01", .OpDate = "2020-01-01"}},
             .WS_getacmextra = {New With {.Code = 77, .Slcd = "SL", .NarcoLicence = "NL", .PIN = 560001}}})
         Assert.Equal("Grp", Scalar(Db, "select Name from companygroup where Code = 7"))
-        Assert.Equal("1|C1|Comp|7", Line(Db, "select Code, Altercode, Name, CompGroup from company"))
-        Assert.Equal("1|HC|H1|11|12;2|IC|I1|12|;3|TP|T1|13|", Line(Db, "select Code, Slcd, Altercode, HOcode, IGST from master order by Code"))
+        Assert.Equal("1|C1|Comp|7", Joined(Db, "select Code, Altercode, Name, CompGroup from company"))
+        Assert.Equal("1|HC|H1|11|12;2|IC|I1|12|;3|TP|T1|13|", Joined(Db, "select Code, Slcd, Altercode, HOcode, IGST from master order by Code"))
         Assert.Equal("Salt", Scalar(Db, "select Name from salt where Code = 5"))
-        Assert.Equal("1|900|Tab", Line(Db, "select Code, MatchedCodes, Name from item"))
+        Assert.Equal("1|900|Tab", Joined(Db, "select Code, MatchedCodes, Name from item"))
         Assert.Equal(1001, Scalar(Db, "select Code from groupmst where Altercode = 'BG1'"))
-        Assert.Equal("1|SL|1001|77", Line(Db, "select Code, Slcd, Groupcode, HOCode from acm where Altercode = 'A1'"))
-        Assert.Equal("1|77|NL|560001", Line(Db, "select Code, HoCode, NarcoLicence, PIN from acmextra"))
+        Assert.Equal("1|SL|1001|77", Joined(Db, "select Code, Slcd, Groupcode, HOCode from acm where Altercode = 'A1'"))
+        Assert.Equal("1|77|NL|560001", Joined(Db, "select Code, HoCode, NarcoLicence, PIN from acmextra"))
         Assert.Null(ErrLog("Errlog_InvalidDetails.txt"))
     End Sub
 
@@ -56,7 +56,7 @@ Public Class WsPullTests
         Run("#BGL", New With {
             .WS_getbalancesheet = {New With {.Altercode = "OLD", .Name = "Renamed"}, New With {.Altercode = "BG1", .Name = "B1"}, New With {.Altercode = "BG2", .Name = "B2"}},
             .WS_getsl_gl = {New With {.Code = 77, .Altercode = "A1", .Slcd = "SL", .Name = "Acc", .DLExpiry = "2020-01-01", .OpDate = "2020-01-01"}}})
-        Assert.Equal("5|OLD|Renamed;1001|BG1|B1;1002|BG2|B2", Line(Db, "select Code, Altercode, Name from groupmst order by Code"))
+        Assert.Equal("5|OLD|Renamed;1001|BG1|B1;1002|BG2|B2", Joined(Db, "select Code, Altercode, Name from groupmst order by Code"))
         Assert.Equal(0, Scalar(Db, "select count(*) from acm"))
     End Sub
 
@@ -68,13 +68,8 @@ Public Class WsPullTests
             .WS_getbalancesheet = {New With {.Altercode = "BG1", .Name = "B1"}},
             .WS_getsl_gl = {New With {.Code = 77, .Altercode = "A1", .Slcd = "SL", .Name = "Acc", .DLExpiry = "2020-01-01", .OpDate = "2020-01-01"}},
             .WS_getacmextra = {New With {.Code = 99, .Slcd = "SL", .NarcoLicence = "NL"}}})
-        Assert.Equal("1|A1", Line(Db, "select Code, Altercode from acm"))
-        Assert.Equal("1|77|", Line(Db, "select Code, HoCode, isnull(NarcoLicence, '') from acmextra"))
+        Assert.Equal("1|A1", Joined(Db, "select Code, Altercode from acm"))
+        Assert.Equal("1|77|", Joined(Db, "select Code, HoCode, isnull(NarcoLicence, '') from acmextra"))
         Assert.Equal(1, Scalar(Db, "select count(*) from groupmst"))
     End Sub
-
-    ''' <summary>The rows of a query, columns joined by | and rows by ;.</summary>
-    Public Shared Function Line(ByVal dbName As String, ByVal sql As String) As String
-        Return String.Join(";", Rows(dbName, sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
-    End Function
 End Class
