@@ -294,6 +294,7 @@ Partial Public Class FrmSync
 #Region "Form Events"
     Private Sub FrmSync_Activated(sender As Object, e As EventArgs) Handles Me.Activated
         Me.WindowState = FormWindowState.Minimized
+        RemoveHandler Me.Activated, AddressOf FrmSync_Activated
         FrmSync_Resize(sender, e)
     End Sub
     Private Sub FrmSync_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed

@@ -50,6 +50,13 @@ Public Module Launcher
                         Loop
                     Case "click"
                         Click(form, arg)
+                    Case "trayopen"
+                        ' A double-click on the tray icon raises both of NotifyIcon's double-click events.
+                        Dim icon As NotifyIcon = Member(form, "NotifyIconAPI")
+                        form.Invoke(Sub()
+                                        GetType(NotifyIcon).GetMethod("OnDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(icon, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
+                                        GetType(NotifyIcon).GetMethod("OnMouseDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(icon, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
+                                    End Sub)
                     Case "trayclose"
                         form.Invoke(Sub() Member(form, "NotifyIconAPI").ContextMenu.MenuItems(0).PerformClick())
                     Case "stop"
@@ -58,7 +65,7 @@ Public Module Launcher
                 ' Window state changes come back from the X server a little later.
                 Thread.Sleep(1000)
                 form.Invoke(Sub() Application.DoEvents())
-                form.Invoke(Sub() Console.WriteLine(String.Join("|", form.Visible, Member(form, "lblGreen").Visible, Member(form, "lblRed").Visible, Member(form, "Label2").Text, Member(form, "TimerAPI").Enabled, Member(form, "NotifyIconAPI").Visible)))
+                form.Invoke(Sub() Console.WriteLine(String.Join("|", OnScreen(form), Member(form, "lblGreen").Visible, Member(form, "lblRed").Visible, Member(form, "Label2").Text, Member(form, "TimerAPI").Enabled, Member(form, "NotifyIconAPI").Visible, form.WindowState)))
             Catch ex As Exception
                 Console.WriteLine("error " & ex.Message)
             End Try
@@ -76,6 +83,18 @@ Public Module Launcher
             End If
             Thread.Sleep(100)
         Loop
+    End Function
+
+    ''' <summary>
+    ''' Whether the X server shows the form. Mono's Form.Visible can stay False for a form that is
+    ''' up: there Show() on a minimized form runs FrmSync_Resize, which hides it, before
+    ''' WindowState = Normal maps the window again.
+    ''' </summary>
+    Private Function OnScreen(ByVal form As Form) As Boolean
+        Dim info As New ProcessStartInfo("xwininfo", "-id " & form.Handle.ToInt64())
+        info.UseShellExecute = False
+        info.RedirectStandardOutput = True
+        Return Process.Start(info).StandardOutput.ReadToEnd().Contains("IsViewable")
     End Function
 
     ''' <summary>A click on the button, as the mouse gives it, whether or not the form is shown.</summary>

@@ -4,7 +4,7 @@ Public Class StartUpTests
         NewBranchDb("StartUp", "TorteNex", "WS")
         WriteSettings("StartUp", "TorteNex")
         Using p As New Program
-            Assert.Equal("True|True|False|Connected|True|True", p.Send("state"))
+            Assert.Equal("True|True|False|Connected|True|True|Normal", p.Send("state"))
         End Using
         Assert.Null(ErrLog("Errlog_Connection.txt"))
         Assert.Null(ErrLog("Errlog_Internet.txt"))
