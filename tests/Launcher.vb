@@ -54,8 +54,9 @@ Public Module Launcher
                         ' A double-click on the tray icon raises both of NotifyIcon's double-click events.
                         Dim icon As NotifyIcon = Member(form, "NotifyIconAPI")
                         form.Invoke(Sub()
-                                        GetType(NotifyIcon).GetMethod("OnDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(icon, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
-                                        GetType(NotifyIcon).GetMethod("OnMouseDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(icon, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
+                                        For Each raise As String In {"OnDoubleClick", "OnMouseDoubleClick"}
+                                            GetType(NotifyIcon).GetMethod(raise, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(icon, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
+                                        Next
                                     End Sub)
                     Case "trayclose"
                         form.Invoke(Sub() Member(form, "NotifyIconAPI").ContextMenu.MenuItems(0).PerformClick())
@@ -87,8 +88,8 @@ Public Module Launcher
 
     ''' <summary>
     ''' Whether the X server shows the form. Mono's Form.Visible can stay False for a form that is
-    ''' up: there Show() on a minimized form runs FrmSync_Resize, which hides it, before
-    ''' WindowState = Normal maps the window again.
+    ''' up: Show() on a minimized form raises Resize at once, FrmSync_Resize hides the form, and
+    ''' WindowState = Normal then maps the window without setting Visible again.
     ''' </summary>
     Private Function OnScreen(ByVal form As Form) As Boolean
         Dim info As New ProcessStartInfo("xwininfo", "-id " & form.Handle.ToInt64())
