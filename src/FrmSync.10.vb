@@ -7,6 +7,7 @@ Partial Public Class FrmSync
     Inherits System.Windows.Forms.Form
 
     Private Sub DS_GetItem()
+        Dim lFailed As Boolean
 
         Dim dr As SqlDataReader
         Dim rbDate As Date
@@ -35,7 +36,7 @@ Partial Public Class FrmSync
             End If
             dr.Close()
 
-            jString = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & rbDate & """}"
+            jString = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(rbDate, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlDSGetItems, jString, "POST")
 
             If CheckStatusErr() = True Then
@@ -141,15 +142,19 @@ Partial Public Class FrmSync
                         End If
                         stTran.Commit()
                     Catch ex As Exception
+                        lFailed = True
+                        If dr IsNot Nothing Then dr.Close()
                         If IsDBNull(stTran) = False Then
-                            stTran.Rollback()
+                            If stTran IsNot Nothing AndAlso stTran.Connection IsNot Nothing Then stTran.Rollback()
                             CreateTextFile("Errlog_DSItem_" & mStatusCode.ToString + ".txt", ex.Message)
                         End If
                     End Try
                     mcnt = mcnt + 1
                 Next
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtItem'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtItem','" & Format(Now(), "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtItem'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtItem','" & Format(Now(), "dd-MMM-yyyy") & "')")
+                End If
 
 
             End If

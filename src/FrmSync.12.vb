@@ -26,6 +26,7 @@ Partial Public Class FrmSync
     ''' each one locally.
     ''' </summary>
     Private Sub WS_GetHSN()
+        Dim lFailed As Boolean
         Dim trns As SqlTransaction
         Dim dt As New DataTable
         Dim i As Integer = 1
@@ -59,7 +60,7 @@ Partial Public Class FrmSync
             End If
             rsG.Close()
 
-            Dim gData As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & dtSync & """,""lSlcd"":""" & Stp & """}"
+            Dim gData As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(dtSync, "dd-MMM-yyyy") & """,""lSlcd"":""" & Stp & """}"
 
             mStrResponse = methodRequest(mUrlWSGetMaster,
                               gData, "POST")
@@ -98,6 +99,7 @@ Partial Public Class FrmSync
                     ' For example, with 3 records, i=1 gives 33.33, reported as 33, and i=3 gives
                     ' 100.
                     BackgroundWorker1.ReportProgress(100 / datalist.Count * i)
+                    Dim rs As SqlDataReader
                     Try
                         If db.State = ConnectionState.Closed Then
                             Connect()
@@ -106,7 +108,6 @@ Partial Public Class FrmSync
                         ' Each record gets its own transaction. A failure rolls back only that
                         ' record, and the loop carries on with the next one.
                         trns = db.BeginTransaction
-                        Dim rs As SqlDataReader
                         Dim cmd As SqlCommand
                         ' The match key is altercode plus all three tax rates, so the same
                         ' altercode with different IGST, CGST or SGST values is inserted as a
@@ -136,8 +137,10 @@ Partial Public Class FrmSync
                         trns.Commit()
 
                     Catch ex As Exception
+                        lFailed = True
+                        If rs IsNot Nothing Then rs.Close()
                         If Not IsDBNull(trns) Then
-                            trns.Rollback()
+                            If trns IsNot Nothing AndAlso trns.Connection IsNot Nothing Then trns.Rollback()
                             CreateTextFile("Errlog_WSHSN_" & mStatusCode.ToString & ".txt", mStrsql & vbCrLf + ex.Message)
                         End If
                     End Try
@@ -146,11 +149,13 @@ Partial Public Class FrmSync
                     i = i + 1
                 Next
 
-                ' The new sync date is written after the loop even if some records failed and were
-                ' rolled back. It is today's date, so the next run asks only for records from
-                ' today on.
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtHSN'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtHSN','" & Format(Now, "dd-MMM-yyyy") & "')")
+                ' The new sync date is written after the loop only when no record failed, so a
+                ' failed one is asked for again. It is today's date, so the next run asks only for
+                ' records from today on.
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtHSN'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtHSN','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
 
             End If
         Catch ex As Exception
@@ -163,6 +168,7 @@ Partial Public Class FrmSync
     ''' sync-date entry.
     ''' </summary>
     Private Sub WS_GetIC()
+        Dim lFailed As Boolean
         Dim trns As SqlTransaction
         Dim dt As New DataTable
         Dim i As Integer = 1
@@ -194,7 +200,7 @@ Partial Public Class FrmSync
             End If
             rsG.Close()
 
-            Dim gData As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & dtSync & """,""lSlcd"":""" & Stp & """}"
+            Dim gData As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(dtSync, "dd-MMM-yyyy") & """,""lSlcd"":""" & Stp & """}"
 
             mStrResponse = methodRequest(mUrlWSGetMaster,
                               gData, "POST")
@@ -221,13 +227,13 @@ Partial Public Class FrmSync
                 For Each Master As DataMember.Master In datalist
 
                     BackgroundWorker1.ReportProgress(100 / datalist.Count * i)
+                    Dim rs As SqlDataReader
                     Try
                         If db.State = ConnectionState.Closed Then
                             Connect()
                         End If
 
                         trns = db.BeginTransaction
-                        Dim rs As SqlDataReader
                         Dim cmd As SqlCommand
                         ' Matching here is on altercode alone within the slcd group, so one
                         ' incoming record updates every local row sharing that altercode and slcd.
@@ -248,8 +254,10 @@ Partial Public Class FrmSync
                         trns.Commit()
 
                     Catch ex As Exception
+                        lFailed = True
+                        If rs IsNot Nothing Then rs.Close()
                         If Not IsDBNull(trns) Then
-                            trns.Rollback()
+                            If trns IsNot Nothing AndAlso trns.Connection IsNot Nothing Then trns.Rollback()
                             CreateTextFile("Errlog_WSIC_" & mStatusCode.ToString & ".txt", mStrsql & vbCrLf + ex.Message)
                         End If
                     End Try
@@ -258,8 +266,10 @@ Partial Public Class FrmSync
                     i = i + 1
                 Next
 
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtIC'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtIC','" & Format(Now, "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtIC'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtIC','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
 
             End If
         Catch ex As Exception
@@ -272,6 +282,7 @@ Partial Public Class FrmSync
     ''' code.
     ''' </summary>
     Private Sub WS_GetCompanyGrp()
+        Dim lFailed As Boolean
         Dim trns As SqlTransaction
         Dim i As Integer = 1
 
@@ -302,7 +313,7 @@ Partial Public Class FrmSync
 
             ' Unlike the master requests, this payload has no lSlcd field; the company-group URL
             ' takes only the branch name and date.
-            Dim gData As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & dtSync & """}"
+            Dim gData As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(dtSync, "dd-MMM-yyyy") & """}"
 
             mStrResponse = methodRequest(mUrlWSGetCompanyGrp, gData, "POST")
 
@@ -326,13 +337,13 @@ Partial Public Class FrmSync
                 For Each Master As DataMember.CompanyGrp In datalist
 
                     BackgroundWorker1.ReportProgress(100 / datalist.Count * i)
+                    Dim rs As SqlDataReader
                     Try
                         If db.State = ConnectionState.Closed Then
                             Connect()
                         End If
 
                         trns = db.BeginTransaction
-                        Dim rs As SqlDataReader
                         Dim cmd As SqlCommand
                         ' Company groups keep the head-office code as their own key, so no local
                         ' code is generated here.
@@ -351,8 +362,10 @@ Partial Public Class FrmSync
                         trns.Commit()
 
                     Catch ex As Exception
+                        lFailed = True
+                        If rs IsNot Nothing Then rs.Close()
                         If Not IsDBNull(trns) Then
-                            trns.Rollback()
+                            If trns IsNot Nothing AndAlso trns.Connection IsNot Nothing Then trns.Rollback()
                             CreateTextFile("Errlog_WS_CompanyGrp_" & mStatusCode.ToString & ".txt", mStrsql & vbCrLf + ex.Message)
                         End If
                     End Try
@@ -360,8 +373,10 @@ Partial Public Class FrmSync
 
                     i = i + 1
                 Next
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompGrp'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompGrp','" & Format(Now, "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompGrp'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompGrp','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
 
             End If
         Catch ex As Exception

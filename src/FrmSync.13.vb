@@ -8,6 +8,7 @@ Partial Public Class FrmSync
     Inherits System.Windows.Forms.Form
 
   Private Sub WS_GetCompany()
+      Dim lFailed As Boolean
     Dim tnx As SqlTransaction
     Dim dr As SqlDataReader
     Dim ctr As Integer = 1
@@ -38,7 +39,7 @@ Partial Public Class FrmSync
       End If
       dr.Close()
 
-      mParaValue = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & mDate & """}"
+      mParaValue = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(mDate, "dd-MMM-yyyy") & """}"
 
       mStrResponse = methodRequest(mUrlWSGetCompany, mParaValue, "POST")
 
@@ -101,8 +102,9 @@ Partial Public Class FrmSync
             gda.InsertUpdateDeleteRecord(mStrsql, tnx, 0)
             tnx.Commit()
           Catch ex As Exception
+              lFailed = True
             If Not IsDBNull(tnx) Then
-              tnx.Rollback()
+              If tnx IsNot Nothing AndAlso tnx.Connection IsNot Nothing Then tnx.Rollback()
               CreateTextFile("Errlog_WSCompany_" & mStatusCode.ToString & ".txt", mStrsql & vbCrLf & ex.Message)
             End If
           End Try
@@ -110,8 +112,10 @@ Partial Public Class FrmSync
         Next
 
         'handle insert or update for LastSyncDtCompany
-        gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompany'", 0)
-        gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompany','" & Format(Now, "dd-MMM-yyyy") & "')", 0)
+        If Not lFailed Then
+            gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompany'", 0)
+            gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompany','" & Format(Now, "dd-MMM-yyyy") & "')", 0)
+        End If
       End If
     Catch ex As Exception
       CreateTextFile("Errlog_WSCompany_" & mStatusCode.ToString & ".txt", ex.Message)
@@ -120,6 +124,7 @@ Partial Public Class FrmSync
   End Sub
 
   Private Sub WS_GetSalt()
+      Dim lFailed As Boolean
     Dim tnx As SqlTransaction
     Dim dr As SqlDataReader
     Dim ctr As Integer = 1
@@ -150,7 +155,7 @@ Partial Public Class FrmSync
       End If
       dr.Close()
 
-      mParaValue = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & mDate & """}"
+      mParaValue = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(mDate, "dd-MMM-yyyy") & """}"
 
       mStrResponse = methodRequest(mUrlWSGetSalt, mParaValue, "POST")
 
@@ -195,8 +200,9 @@ Partial Public Class FrmSync
             gda.InsertUpdateDeleteRecord(mStrsql, tnx, 0)
             tnx.Commit()
           Catch ex As Exception
+              lFailed = True
             If Not IsDBNull(tnx) Then
-              tnx.Rollback()
+              If tnx IsNot Nothing AndAlso tnx.Connection IsNot Nothing Then tnx.Rollback()
               CreateTextFile("Errlog_WSSalt_" & mStatusCode.ToString & ".txt", mStrsql & vbCrLf & ex.Message)
             End If
           End Try
@@ -204,8 +210,10 @@ Partial Public Class FrmSync
         Next
 
         'handle insert or update for LastSyncDtSalt
-        gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtSalt'", 0)
-        gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtSalt','" & Format(Now, "dd-MMM-yyyy") & "')", 0)
+        If Not lFailed Then
+            gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtSalt'", 0)
+            gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtSalt','" & Format(Now, "dd-MMM-yyyy") & "')", 0)
+        End If
       End If
     Catch ex As Exception
       CreateTextFile("Errlog_WSSalt_" & mStatusCode.ToString & ".txt", mStrResponse)

@@ -7,6 +7,7 @@ Partial Public Class FrmSync
 
 
     Private Sub RET_GetItem()
+        Dim lFailed As Boolean
         Dim vTrans As SqlTransaction
         Dim dtJSon As New DataTable
         Dim vcenter As Integer = 1
@@ -42,7 +43,7 @@ Partial Public Class FrmSync
             End If
             drT.Close()
 
-            mUrl = "{" & Chr(34) & "lSuppName" & Chr(34) & ":" & Chr(34) & gBranchName & Chr(34) & "," & Chr(34) & "lDate" & Chr(34) & ":" & Chr(34) & pDt & Chr(34) & "}"
+            mUrl = "{" & Chr(34) & "lSuppName" & Chr(34) & ":" & Chr(34) & gBranchName & Chr(34) & "," & Chr(34) & "lDate" & Chr(34) & ":" & Chr(34) & Format(pDt, "dd-MMM-yyyy") & Chr(34) & "}"
 
             mStrResponse = methodRequest(mUrlWSGetItems, mUrl, "POST")
             Dim hasError As Boolean = CheckStatusErr()
@@ -248,16 +249,20 @@ Partial Public Class FrmSync
 
                         vTrans.Commit()
                     Catch ex As Exception
+                        lFailed = True
+                        If drT IsNot Nothing Then drT.Close()
                         If IsDBNull(vTrans) = False Then
-                            vTrans.Rollback()
+                            If vTrans IsNot Nothing AndAlso vTrans.Connection IsNot Nothing Then vTrans.Rollback()
                             CreateTextFile("Errlog_RETItem_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
                     vcenter += 1
                 Next
 
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtItem'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtItem','" & Format(Now, "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtItem'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtItem','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
 
             End If
 
@@ -267,6 +272,7 @@ Partial Public Class FrmSync
     End Sub
 
     Private Sub RET_GetMasters()
+        Dim lFailed As Boolean
         Dim vTrans As SqlTransaction
         Dim dtJSon As New DataTable
         Dim vcenter As Integer = 1
@@ -302,7 +308,7 @@ Partial Public Class FrmSync
             drT.Close()
 
 
-            mUrl = "{" & Chr(34) & "lSuppName" & Chr(34) & ":" & Chr(34) & gBranchName & Chr(34) & "," & Chr(34) & "lDate" & Chr(34) & ":" & Chr(34) & pDt & Chr(34) & "," & Chr(34) & "lSlcd" & Chr(34) & ":" & Chr(34) & mCode & Chr(34) & "}"
+            mUrl = "{" & Chr(34) & "lSuppName" & Chr(34) & ":" & Chr(34) & gBranchName & Chr(34) & "," & Chr(34) & "lDate" & Chr(34) & ":" & Chr(34) & Format(pDt, "dd-MMM-yyyy") & Chr(34) & "," & Chr(34) & "lSlcd" & Chr(34) & ":" & Chr(34) & mCode & Chr(34) & "}"
 
             mStrResponse = methodRequest(mUrlWSGetMaster, mUrl, "POST")
             Dim hasError As Boolean = CheckStatusErr()
@@ -391,16 +397,20 @@ Partial Public Class FrmSync
                         vTrans.Commit()
 
                     Catch ex As Exception
+                        lFailed = True
+                        If drT IsNot Nothing Then drT.Close()
                         If IsDBNull(vTrans) = False Then
-                            vTrans.Rollback()
+                            If vTrans IsNot Nothing AndAlso vTrans.Connection IsNot Nothing Then vTrans.Rollback()
                             CreateTextFile("Errlog_RETMaster_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
                     vcenter += 1
                 Next
 
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtMaster'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtMaster','" & Format(Now, "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtMaster'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtMaster','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
 
             End If
 

@@ -20,6 +20,7 @@ Partial Public Class FrmSync
     ''' each one locally, one transaction per record.
     ''' </summary>
     Private Sub RET_GetCompany()
+        Dim lFailed As Boolean
 
         Dim lngcntr As Integer = 1
         Dim strcode As String = ""
@@ -53,7 +54,7 @@ Partial Public Class FrmSync
             End If
             mdrd.Close()
 
-            Dim mStrBody As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & lDate & """}"
+            Dim mStrBody As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(lDate, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlWSGetCompany, mStrBody, "POST")
 
             ' On an error status the raw response is logged and the stored date is left alone, so
@@ -119,8 +120,9 @@ Partial Public Class FrmSync
                     Catch ex As Exception
                         ' A failed record is rolled back and logged, and the loop moves on to the
                         ' next one.
+                        lFailed = True
                         If IsDBNull(trnetime) = False Then
-                            trnetime.Rollback()
+                            If trnetime IsNot Nothing AndAlso trnetime.Connection IsNot Nothing Then trnetime.Rollback()
                             CreateTextFile("Errlog_RETCompany_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
@@ -128,11 +130,13 @@ Partial Public Class FrmSync
 
                 Next
 
-                ' These run outside any record transaction and after the loop, even if some
-                ' records failed. Delete then insert keeps one row for the caption, holding
-                ' today's date without a time.
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompany'", 0)
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompany','" & Format(Now, "dd-MMM-yyyy") & "')", 0)
+                ' These run outside any record transaction and after the loop, and only when no
+                ' record failed, so a failed one is asked for again. Delete then insert keeps one
+                ' row for the caption, holding today's date without a time.
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompany'", 0)
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompany','" & Format(Now, "dd-MMM-yyyy") & "')", 0)
+                End If
 
             End If
 
@@ -149,6 +153,7 @@ Partial Public Class FrmSync
     ''' Same flow as RET_GetCompany for salts, using LastSyncDtSalt and WSSaltResult.
     ''' </summary>
     Private Sub RET_GetSalt()
+        Dim lFailed As Boolean
 
         Dim lngcntr As Integer = 1
         Dim strcode As String = ""
@@ -177,7 +182,7 @@ Partial Public Class FrmSync
             End If
             mdrd.Close()
 
-            Dim mStrBody As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & lDate & """}"
+            Dim mStrBody As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(lDate, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlWSGetSalt, mStrBody, "POST")
 
             ' An error status leaves LastSyncDtSalt unchanged, so the same range is requested next
@@ -222,8 +227,9 @@ Partial Public Class FrmSync
                         gda.InsertUpdateDeleteRecord(mStrsql, trnetime, 0)
                         trnetime.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If IsDBNull(trnetime) = False Then
-                            trnetime.Rollback()
+                            If trnetime IsNot Nothing AndAlso trnetime.Connection IsNot Nothing Then trnetime.Rollback()
                             CreateTextFile("Errlog_RETSalt_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
@@ -231,9 +237,11 @@ Partial Public Class FrmSync
 
                 Next
 
-                ' This advances the date even when some salts failed and were rolled back.
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtSalt'", 0)
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtSalt','" & Format(Now, "dd-MMM-yyyy") & "')", 0)
+                ' This advances the date only when no salt failed and was rolled back.
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtSalt'", 0)
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtSalt','" & Format(Now, "dd-MMM-yyyy") & "')", 0)
+                End If
 
             End If
 

@@ -12,9 +12,10 @@ Partial Public Class FrmSync
     ''' <summary>
     ''' Pulls transporter ("TP") master records changed since the last sync date, then inserts or
     ''' updates each one locally. The new sync date is stored only if the response holds at least
-    ''' one record.
+    ''' one record and none fails.
     ''' </summary>
     Private Sub WS_GetTemperature()
+        Dim lFailed As Boolean
         Dim tran As SqlTransaction
         Dim mMasterType As String
         Dim i As Integer
@@ -52,7 +53,7 @@ Partial Public Class FrmSync
                 mlastdate = "01-Apr-2016"
             End If
             mDr.Close()
-            mreqData = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & mlastdate & """,""lSlcd"":""" & mMasterType & """}"
+            mreqData = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(mlastdate, "dd-MMM-yyyy") & """,""lSlcd"":""" & mMasterType & """}"
 
 
             mStrResponse = methodRequest(mUrlWSGetMaster, mreqData, "POST")
@@ -132,17 +133,20 @@ Partial Public Class FrmSync
                         cmd.ExecuteNonQuery()
                         tran.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If IsDBNull(tran) = False Then
-                            tran.Rollback()
+                            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                             CreateTextFile("Errlog_WSTemp_" & mStatusCode.ToString & ".txt", mStrsql & vbNewLine & ex.Message)
                         End If
                     End Try
                     i = i + 1
                 Next
-                ' Runs after the loop whatever happened to single records, so the next run starts
-                ' from today. Failed records are only logged.
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtTP'", 0)
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtTP','" & Format(Now, "dd-MMM-yyyy") & "')", 0)
+                ' Runs after the loop when no single record failed, so the next run starts from
+                ' today. After a failed record the date stays, and it is asked for again.
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtTP'", 0)
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtTP','" & Format(Now, "dd-MMM-yyyy") & "')", 0)
+                End If
 
             End If
 

@@ -5,6 +5,7 @@ Partial Public Class FrmSync
 
 #Region "    W  S    -- A P I   Account Slcd GL Master"
     Private Sub WS_GetSL_GL()
+        Dim lFailed As Boolean
         Dim pCnt As Integer = 0
         Dim mExCnt = 1
 
@@ -37,7 +38,7 @@ Partial Public Class FrmSync
 
             'note: date format should be in dd-MMM-yyyy
             Dim mjsonQueryString As String
-            mjsonQueryString = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & sdt & """}"
+            mjsonQueryString = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(sdt, "dd-MMM-yyyy") & """}"
 
             mStrResponse = methodRequest(mUrlWSGetSl_Gl, mjsonQueryString, "POST")
             If CheckStatusErr() Then
@@ -124,16 +125,19 @@ Partial Public Class FrmSync
 
                         t.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If Not IsDBNull(t) Then
-                            t.Rollback()
+                            If t IsNot Nothing AndAlso t.Connection IsNot Nothing Then t.Rollback()
                             CreateTextFile("Errlog_SLGL_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
                     mExCnt = mExCnt + 1
                 Next
                 gda.InsertUpdateDeleteRecord("update acm set dlexpiry = null where dlexpiry <= '31-Dec-2015'")
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtAcmSLGL'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtAcmSLGL','" & Format(Now, "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtAcmSLGL'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtAcmSLGL','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
 
             End If
         Catch ex As Exception

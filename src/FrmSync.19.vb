@@ -13,6 +13,7 @@ Partial Public Class FrmSync
     Inherits System.Windows.Forms.Form
 
     Private Sub LostOfItems()
+        Dim lTries As Integer
         Dim dt As New DataTable
         Dim oMid, oCnt, oStart, oRow, oRecid As Integer
         Dim oJson, oRowCount As String
@@ -67,11 +68,15 @@ Partial Public Class FrmSync
                     oJson = JsonConvert.SerializeObject(dt)
                     ' Remembers the last Recid of this batch as the lower bound for the next one.
                     oRecid = dt.Rows(dt.Rows.Count - 1)("Recid").ToString()
+                    lTries = 0
 RepeatApi1:
                     mStrResponse = methodRequest(mUrlloi, oJson, "POST")
-                    ' Status 5 repeats the same request at once. Any other status falls through to
-                    ' the error check.
-                    If mStatusCode = 5 Then
+                    ' Status 5 repeats the same request a second later, up to five tries in all; a
+                    ' status 5 still there is an error. Any other status falls through to the error
+                    ' check.
+                    lTries += 1
+                    If mStatusCode = 5 And lTries < 5 Then
+                        Thread.Sleep(1000)
                         GoTo RepeatApi1
                     End If
 
@@ -92,7 +97,7 @@ RepeatApi1:
                 gda.InsertUpdateDeleteRecord("update p set p.StndRecon = 'Y' from porder p inner join zzTmpLOI t on (p.Ordno=t.Ordno and p.odt=t.odt and p.acno=t.acno)", tran)
                 tran.Commit()
             Catch ex As Exception
-                If IsDBNull(tran) = False Then tran.Rollback()
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             End Try
         Catch ex As Exception
             CreateTextFile("Errlog_LOI_End_" & mStatusCode.ToString() & ".txt", ex.Message)
@@ -108,6 +113,7 @@ RepeatApi1:
 
     End Sub
     Private Sub Recon_SendIO()
+        Dim lTries As Integer
         Dim dt As New DataTable
         Dim oMid, oCnt, oStart, oRow, oRecid As Integer
         Dim oJson, oRowCount As String
@@ -158,9 +164,12 @@ RepeatApi1:
                 If dt.Rows.Count > 0 Then
                     oJson = JsonConvert.SerializeObject(dt)
                     oRecid = dt.Rows(dt.Rows.Count - 1)("Recid").ToString()
+                    lTries = 0
 RepeatApi1:
                     mStrResponse = methodRequest(mUrlSTNDRecon, oJson, "POST")
-                    If mStatusCode = 5 Then
+                    lTries += 1
+                    If mStatusCode = 5 And lTries < 5 Then
+                        Thread.Sleep(1000)
                         GoTo RepeatApi1
                     End If
 
@@ -178,7 +187,7 @@ RepeatApi1:
                 gda.InsertUpdateDeleteRecord("update p set p.StndRecon = 'Y' from PorderSL p inner join zzTmpSTNDRecon_SendIO t on (p.odt=t.vdt and p.ordno=t.vno) where p.StndUpDown = 'U'", tran)
                 tran.Commit()
             Catch ex As Exception
-                If IsDBNull(tran) = False Then tran.Rollback()
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             End Try
         Catch ex As Exception
             CreateTextFile("Errlog_STNDReconSend_End_" & mStatusCode.ToString() & ".txt", ex.Message)
@@ -193,6 +202,7 @@ RepeatApi1:
         End Try
     End Sub
     Private Sub Recon_ReceiveIO()
+        Dim lTries As Integer
         Dim oJson As String
         Dim tran As SqlTransaction
         Dim jmsg As JObject
@@ -233,10 +243,13 @@ RepeatApi1:
                 ' because the service is sent an array, here with a single element.
                 oJson = New JObject(dt.Columns.Cast(Of Data.DataColumn)().[Select](Function(column) New JProperty(column.ColumnName, dt.Rows(oStart - 1)(column.ColumnName)))).ToString(Formatting.None)
                 oOrderNo = dt.Rows(oStart - 1)("Ordno")
-                oVdt = dt.Rows(oStart - 1)("Vdt")
+                oVdt = Format(dt.Rows(oStart - 1)("Vdt"), "dd-MMM-yyyy")
+                lTries = 0
 RepeatApi2:
                 mStrResponse = methodRequest(mUrlSTNDRecon, "[" & oJson & "]", "POST")
-                If mStatusCode = 5 Then
+                lTries += 1
+                If mStatusCode = 5 And lTries < 5 Then
+                    Thread.Sleep(1000)
                     GoTo RepeatApi2
                 End If
                 If CheckStatusErr() = True Then
@@ -260,7 +273,7 @@ RepeatApi2:
                 gda.InsertUpdateDeleteRecord("update p set p.StndRecon = 'Y' from Pordercount p inner join zzTmpSTNDRecon_ReceiveIO t on (p.odt=t.vdt and p.Ordno=t.Ordno) where t.Recon = 'Y'", tran)
                 tran.Commit()
             Catch ex As Exception
-                If IsDBNull(tran) = False Then tran.Rollback()
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             End Try
         Catch ex As Exception
             CreateTextFile("Errlog_STNDReconReceive_End_" & mStatusCode.ToString() & ".txt", ex.Message)
@@ -276,6 +289,7 @@ RepeatApi2:
     End Sub
 
     Private Sub Internal_IO_Send()
+        Dim lTries As Integer
         Dim dt, dt1 As New DataTable
         Dim tran As SqlTransaction
         Dim oRowStore, oRow As Integer
@@ -320,9 +334,12 @@ RepeatApi2:
                 dt1 = gda.ExecuteDataTable(mStrsql)
                 oJson = JsonConvert.SerializeObject(dt1)
 
+                lTries = 0
 RepeatApi3:
                 mStrResponse = methodRequest(mUrlUploadInternalIO, oJson, "POST")
-                If mStatusCode = 5 Then
+                lTries += 1
+                If mStatusCode = 5 And lTries < 5 Then
+                    Thread.Sleep(1000)
                     GoTo RepeatApi3
                 End If
                 If CheckStatusErr() = True Then
@@ -344,7 +361,7 @@ RepeatApi3:
                           " and Odt = '" & Format(dt.Rows(oRow)("Odt"), "dd-MMM-yyyy") & "'", tran)
                     tran.Commit()
                 Catch ex As Exception
-                    If IsDBNull(tran) = False Then tran.Rollback()
+                    If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                 End Try
 
             Next

@@ -40,6 +40,9 @@ Partial Public Class FrmSync
                 End Try
             End Using
         Catch ex As WebException
+            ' With no answer at all (a timeout, say) there is no status to keep: the error goes
+            ' to the caller as it is.
+            If ex.Response Is Nothing Then Throw
             mStatusCode = CType(ex.Response, HttpWebResponse).StatusCode
             ' On an HTTP error the error body is still read into mStrResponse, so callers can
             ' write the service's own message to the log.
@@ -53,7 +56,8 @@ Partial Public Class FrmSync
                 reader.Close()
             End Try
         Catch ex As Exception
-
+            ' Any other failure goes to the caller too, rather than the previous call's answer.
+            Throw
         End Try
         Return mStrResponse
     End Function
@@ -275,6 +279,7 @@ SkipESMSync:
         File.WriteAllText(My.Application.Info.DirectoryPath & "\ErrLog\" & lFileName, lErrMessage)
     End Sub
     Private Sub GetFifo()
+        Dim lFailed As Boolean
         Dim dr1 As SqlDataReader
         Dim mFifoDet As DataMember.FifoDet
         Dim lRecCount As Integer, cntr As Integer
@@ -304,9 +309,9 @@ SkipESMSync:
                 mLastSyncDt = CDate("01-Apr-2016")
             End If
             dr1.Close()
-            ' This gives {"lSuppName":"<branch>","lDate":"<date>"}, with the date turned to text
-            ' by the current culture.
-            Dim lReqString As String = "{" & Chr(34) & "lSuppName" & Chr(34) & ":" & Chr(34) & gBranchName & Chr(34) & "," & Chr(34) & "lDate" & Chr(34) & ":" & Chr(34) & mLastSyncDt & Chr(34) & "}"
+            ' This gives {"lSuppName":"<branch>","lDate":"<date>"}, with the date as dd-MMM-yyyy
+            ' whatever the machine's date format.
+            Dim lReqString As String = "{" & Chr(34) & "lSuppName" & Chr(34) & ":" & Chr(34) & gBranchName & Chr(34) & "," & Chr(34) & "lDate" & Chr(34) & ":" & Chr(34) & Format(mLastSyncDt, "dd-MMM-yyyy") & Chr(34) & "}"
             mStrResponse = methodRequest(mUrlBranchGetFifo, lReqString)
             If CheckStatusErr() Then
                 CreateTextFile("Errlog_Fifo_" + mStatusCode.ToString + ".txt", mStrResponse)
@@ -345,17 +350,20 @@ SkipESMSync:
                         gda.InsertUpdateDeleteRecord(mStrsql, mSqltransN)
                         mSqltransN.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If Not IsDBNull(mSqltransN) Then
-                            mSqltransN.Rollback()
+                            If mSqltransN IsNot Nothing AndAlso mSqltransN.Connection IsNot Nothing Then mSqltransN.Rollback()
                             CreateTextFile("Errlog_Fifo_" + mStatusCode.ToString + ".txt", ex.Message)
                         End If
                     End Try
                 Next
                 ' The date marker is rewritten outside the record transactions and is set to today
-                ' even when some records failed. It only changes when the service returned at
-                ' least one record.
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtFifo'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtFifo','" & Format(Now, "dd-MMM-yyyy") & "')")
+                ' only when no record failed. It only changes when the service returned at least
+                ' one record.
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtFifo'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtFifo','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_Fifo_" + mStatusCode.ToString + ".txt", ex.Message)
@@ -363,6 +371,7 @@ SkipESMSync:
     End Sub
 
     Private Sub GetCompList()
+        Dim lFailed As Boolean
         Dim dr1 As SqlDataReader
         Dim mCompList As DataMember.CompList
         Dim lRecCount As Integer, cntr As Integer
@@ -388,7 +397,7 @@ SkipESMSync:
                 mLastSyncDt = CDate("01-Apr-2016")
             End If
             dr1.Close()
-            Dim lReqString As String = "{" & Chr(34) & "lSuppName" & Chr(34) & ":" & Chr(34) & gBranchName & Chr(34) & "," & Chr(34) & "lDate" & Chr(34) & ":" & Chr(34) & mLastSyncDt & Chr(34) & "}"
+            Dim lReqString As String = "{" & Chr(34) & "lSuppName" & Chr(34) & ":" & Chr(34) & gBranchName & Chr(34) & "," & Chr(34) & "lDate" & Chr(34) & ":" & Chr(34) & Format(mLastSyncDt, "dd-MMM-yyyy") & Chr(34) & "}"
             mStrResponse = methodRequest(mUrlBranchCompList, lReqString)
             If CheckStatusErr() Then
                 CreateTextFile("Errlog_CompList_" + mStatusCode.ToString + ".txt", mStrResponse)
@@ -438,16 +447,19 @@ SkipESMSync:
                         End If
                         mSqltransN.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If Not IsDBNull(mSqltransN) Then
-                            mSqltransN.Rollback()
+                            If mSqltransN IsNot Nothing AndAlso mSqltransN.Connection IsNot Nothing Then mSqltransN.Rollback()
                             CreateTextFile("Errlog_CompList_" + mStatusCode.ToString + ".txt", ex.Message)
                         End If
                     End Try
                 Next
                 ' The same marker rule applies here: delete then insert today's date, outside the
-                ' record transactions.
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncCompList'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncCompList','" & Format(Now, "dd-MMM-yyyy") & "')")
+                ' record transactions, when no record failed.
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncCompList'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncCompList','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_CompList_" + mStatusCode.ToString + ".txt", ex.Message)

@@ -129,14 +129,14 @@ Partial Public Class FrmSync
 
                                 mStrsql = "Insert into Porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime) " &
                                 " select " & lMaxOrderNo & ",Porderno,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime from zzTmpReceiveIO where Porderno=" & Dt.Rows(i)("Porderno").ToString &
-                                " and acno=" & Dt.Rows(i)("acno").ToString & " and odt='" & Dt.Rows(i)("odt").ToString & "'"
+                                " and acno=" & Dt.Rows(i)("acno").ToString & " and odt='" & Format(Dt.Rows(i)("odt"), "dd-MMM-yyyy") & "'"
                                 gda.InsertUpdateDeleteRecord(mStrsql, lTrx)
 
                                 ' Porderno is stored as CustOrdNo and Uid as Ordtype.
                                 mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DownloadDate) " &
                                 " select distinct " & lMaxOrderNo & ",odt,Acno,0,Tag,Uid,mTime,Porderno,'" & Format(Now, "dd-MMM-yy") & "'" &
                                 " from zzTmpReceiveIO where Porderno=" & Dt.Rows(i)("Porderno").ToString &
-                                " and acno=" & Dt.Rows(i)("acno").ToString & " and odt='" & Dt.Rows(i)("odt").ToString & "'"
+                                " and acno=" & Dt.Rows(i)("acno").ToString & " and odt='" & Format(Dt.Rows(i)("odt"), "dd-MMM-yyyy") & "'"
                                 gda.InsertUpdateDeleteRecord(mStrsql, lTrx)
 
 

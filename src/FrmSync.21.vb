@@ -15,6 +15,7 @@ Partial Public Class FrmSync
     End Function
 
     Private Sub ESM_GetAcm()
+        Dim lFailed As Boolean
         Dim dt As New DataTable()
         Dim tran As SqlTransaction
         Dim i, vcnt As Integer
@@ -46,7 +47,7 @@ Partial Public Class FrmSync
                 mLastESMAcmSyncDt = "01-Apr-2016"
             End If
             rdr.Close()
-            Dim mjsonStr As String = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & vLastSyncDt & """}"
+            Dim mjsonStr As String = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & Format(vLastSyncDt, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlESMGetAcm, mjsonStr, "POST")
             ' The raw response body goes to the log. The file name carries the HTTP status code.
             If CheckStatusErr() Then
@@ -139,16 +140,20 @@ Partial Public Class FrmSync
                         ' at all.
                         tran.Commit()
                     Catch ex As Exception
+                        lFailed = True
+                        If rdr IsNot Nothing Then rdr.Close()
                         If IsDBNull(tran) = False Then
-                            tran.Rollback()
+                            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                             CreateTextFile("Errlog_ESMAcm_" + mStatusCode.ToString + ".txt", ex.Message)
                         End If
                     End Try
                 Next i
-                ' The date is replaced only after the loop ends, even when single records failed
-                ' and were logged. Delete then insert leaves one row for this caption.
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='ESMLastSyncDtAcm'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('ESMLastSyncDtAcm','" & Format(Now, "dd-MMM-yyyy") & "')")
+                ' The date is replaced only after the loop ends, and only when no single record
+                ' failed. Delete then insert leaves one row for this caption.
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='ESMLastSyncDtAcm'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('ESMLastSyncDtAcm','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_ESMAcm_" + mStatusCode.ToString + ".txt", ex.Message)
@@ -175,7 +180,7 @@ Partial Public Class FrmSync
         End Try
         Try
             ' This request sends no date of its own. It uses the date read by ESM_GetAcm.
-            Dim mjsonStr As String = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & mLastESMAcmSyncDt & """}"
+            Dim mjsonStr As String = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & Format(mLastESMAcmSyncDt, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlESMGetAcmExtra, mjsonStr, "POST")
             If CheckStatusErr() Then
                 CreateTextFile("Errlog_ESMAcmExtra_" + mStatusCode.ToString + ".txt", mStrResponse)
@@ -209,8 +214,9 @@ Partial Public Class FrmSync
                         If mStrsql <> "" Then gda.InsertUpdateDeleteRecord(mStrsql, tran)
                         tran.Commit()
                     Catch ex As Exception
+                        If rdr IsNot Nothing Then rdr.Close()
                         If IsDBNull(tran) = False Then
-                            tran.Rollback()
+                            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                             CreateTextFile("Errlog_ESMAcmExtra_" + mStatusCode.ToString + ".txt", ex.Message)
                         End If
                     End Try
@@ -222,6 +228,7 @@ Partial Public Class FrmSync
         End Try
     End Sub
     Private Sub ESM_GetGroupMst()
+        Dim lFailed As Boolean
         Dim dt As New DataTable()
         Dim tran As SqlTransaction
         Dim rdr As SqlClient.SqlDataReader
@@ -245,7 +252,7 @@ Partial Public Class FrmSync
                 vLastSyncDt = "01-Apr-2016"
             End If
             rdr.Close()
-            Dim mjsonStr As String = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & vLastSyncDt & """}"
+            Dim mjsonStr As String = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & Format(vLastSyncDt, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlESMGetGroupMst, mjsonStr, "POST")
             If CheckStatusErr() Then
                 CreateTextFile("Errlog_ESMGrpMst_" + mStatusCode.ToString + ".txt", mStrResponse)
@@ -279,8 +286,9 @@ Partial Public Class FrmSync
                         gda.InsertUpdateDeleteRecord(mStrsql, tran)
                         tran.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If IsDBNull(tran) = False Then
-                            tran.Rollback()
+                            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                             ' Write errors go to Errlog_GrpMst_ files, while request errors go to
                             ' Errlog_ESMGrpMst_ files.
                             CreateTextFile("Errlog_GrpMst_" + mStatusCode.ToString + ".txt", ex.Message)
@@ -289,9 +297,11 @@ Partial Public Class FrmSync
                     i += 1
                 Next row
                 ' As with accounts, the stored date moves to today only after all groups have been
-                ' tried.
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='ESMLastSyncDtGrpMst'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('ESMLastSyncDtGrpMst','" & Format(Now, "dd-MMM-yyyy") & "')")
+                ' tried and none failed.
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='ESMLastSyncDtGrpMst'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('ESMLastSyncDtGrpMst','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_GrpMst_" + mStatusCode.ToString + ".txt", ex.Message)

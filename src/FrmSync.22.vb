@@ -26,9 +26,10 @@ Partial Public Class FrmSync
 #Region "Users"
     ''' <summary>
     ''' Fetches users changed since the last saved sync date, then inserts or updates each one by
-    ''' UserName. If rows arrived, it stores today as the new sync date.
+    ''' UserName. If rows arrived and none failed, it stores today as the new sync date.
     ''' </summary>
     Private Sub ESM_GetUsers()
+        Dim lFailed As Boolean
         Dim lTrans As SqlTransaction
         Dim ldt As DataTable
         Dim lRow As DataRow
@@ -67,9 +68,9 @@ Partial Public Class FrmSync
                 lDt1 = "01-Apr-2016"
             End If
             lDrI.Close()
-            ' The request body is built by concatenation, so lDt1 is turned into text with the
-            ' machine's current date format.
-            lData = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & lDt1 & """}"
+            ' The request body is built by concatenation, with lDt1 written as dd-MMM-yyyy
+            ' whatever the machine's date format.
+            lData = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & Format(lDt1, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlESMGetUsers, lData, "POST")
             ' On an error from CheckStatusErr, the raw response is logged and the method returns
             ' before any table or sync date is touched.
@@ -135,7 +136,7 @@ Partial Public Class FrmSync
                         lDrI.Close()
 
                         ' Each row gets its own transaction. A failing row is rolled back and
-                        ' logged, the loop moves on, and the sync date below is still advanced.
+                        ' logged, the loop moves on, and the sync date below is not advanced.
                         Try
                             ' Reopens the connection if an earlier step left it closed.
                             If db.State = ConnectionState.Closed Then Connect()
@@ -143,8 +144,9 @@ Partial Public Class FrmSync
                             gda.InsertUpdateDeleteRecord(mStrsql, lTrans)
                             lTrans.Commit()
                         Catch ex As Exception
+                            lFailed = True
                             If Not IsDBNull(lTrans) Then
-                                lTrans.Rollback()
+                                If lTrans IsNot Nothing AndAlso lTrans.Connection IsNot Nothing Then lTrans.Rollback()
                                 CreateTextFile("Errlog_ESMUsers_" & mStatusCode.ToString & ".txt", ex.Message)
                             End If
                         End Try
@@ -160,10 +162,12 @@ Partial Public Class FrmSync
                 ' The date is saved only when rows came back. An empty result or a non-2xx status
                 ' keeps the old date, so the next run asks from the same point again.
                 ' Delete-then-insert leaves one row per caption.
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='ESMLastSyncDtUsers'")
-                ' Only today's date is stored, with no time, so the next request repeats anything
-                ' already fetched today.
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('ESMLastSyncDtUsers','" & Format(Now, "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='ESMLastSyncDtUsers'")
+                    ' Only today's date is stored, with no time, so the next request repeats anything
+                    ' already fetched today.
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('ESMLastSyncDtUsers','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_ESMUsers_" & mStatusCode.ToString & ".txt", ex.Message)
@@ -183,6 +187,7 @@ Partial Public Class FrmSync
     ''' ESMSyncDtSecurity.
     ''' </summary>
     Private Sub ESM_GetSecurity()
+        Dim lFailed As Boolean
         Dim lTrans As SqlTransaction
         Dim ldt As DataTable
         Dim lRow As DataRow
@@ -212,7 +217,7 @@ Partial Public Class FrmSync
                 lDt1 = "01-Apr-2016"
             End If
             lDrI.Close()
-            lData = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & lDt1 & """}"
+            lData = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & Format(lDt1, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlESMGetSecurity, lData, "POST")
             If CheckStatusErr() Then
                 CreateTextFile("Errlog_ESMSecur_" & mStatusCode.ToString & ".txt", mStrResponse)
@@ -251,8 +256,9 @@ Partial Public Class FrmSync
                             gda.InsertUpdateDeleteRecord(mStrsql, lTrans)
                             lTrans.Commit()
                         Catch ex As Exception
+                            lFailed = True
                             If Not IsDBNull(lTrans) Then
-                                lTrans.Rollback()
+                                If lTrans IsNot Nothing AndAlso lTrans.Connection IsNot Nothing Then lTrans.Rollback()
                                 CreateTextFile("Errlog_ESMSecur_" & mStatusCode.ToString & ".txt", ex.Message)
                             End If
                         End Try
@@ -263,8 +269,10 @@ Partial Public Class FrmSync
                         TryCast(myEnum, IDisposable).Dispose()
                     End If
                 End Try
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='ESMSyncDtSecurity'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('ESMSyncDtSecurity','" & Format(Now, "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='ESMSyncDtSecurity'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('ESMSyncDtSecurity','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_ESMSecur_" & mStatusCode.ToString & ".txt", ex.Message)
@@ -280,6 +288,7 @@ Partial Public Class FrmSync
     ''' longer exists, then saves its own sync date.
     ''' </summary>
     Private Sub ESM_GetSecurityLevel()
+        Dim lFailed As Boolean
         Dim lTrans As SqlTransaction
         Dim ldt As DataTable
         Dim lRow As DataRow
@@ -309,7 +318,7 @@ Partial Public Class FrmSync
                 lDt1 = "01-Apr-2016"
             End If
             lDrI.Close()
-            lData = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & lDt1 & """}"
+            lData = "{""lSuppName"":""" & gESMCode & """,""lDate"":""" & Format(lDt1, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlESMGetSecurityLevel, lData, "POST")
             If CheckStatusErr() Then
                 CreateTextFile("Errlog_ESMSecur_" & mStatusCode.ToString & ".txt", mStrResponse)
@@ -348,8 +357,9 @@ Partial Public Class FrmSync
                             gda.InsertUpdateDeleteRecord(mStrsql, lTrans)
                             lTrans.Commit()
                         Catch ex As Exception
+                            lFailed = True
                             If Not IsDBNull(lTrans) Then
-                                lTrans.Rollback()
+                                If lTrans IsNot Nothing AndAlso lTrans.Connection IsNot Nothing Then lTrans.Rollback()
                                 CreateTextFile("Errlog_ESMSecur_" & mStatusCode.ToString & ".txt", ex.Message)
                             End If
                         End Try
@@ -364,8 +374,10 @@ Partial Public Class FrmSync
                 ' The join to Security does not narrow the set. This runs after every row has been
                 ' written, so a row inserted in this pass can be removed at once.
                 gda.InsertUpdateDeleteRecord("delete t from Securitylevel t left join Security s on t.Code=s.Code left join Users u on t.Username=u.Username where u.Username is null ")
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='ESMSyncDtSecurityLevel'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('ESMSyncDtSecurityLevel','" & Format(Now, "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='ESMSyncDtSecurityLevel'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('ESMSyncDtSecurityLevel','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_ESMSecur_" & mStatusCode.ToString & ".txt", ex.Message)

@@ -31,7 +31,7 @@ Partial Public Class FrmSync
 
         Try
 
-            Dim lPostValue As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & mLastAcmSyncDt & """}"
+            Dim lPostValue As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(mLastAcmSyncDt, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlBranchGetAcmExtra, lPostValue, "POST")
             If CheckStatusErr() = True Then
                 ' The log file name carries the status code, e.g. Errlog_AcmExtra_500.txt.
@@ -87,9 +87,9 @@ Partial Public Class FrmSync
                         If mdrSync.HasRows = True Then
                             mdrSync.Read()
 
-                            ' CustCat takes the count of CC master rows matching CCAltercode, or 0
-                            ' when CCAltercode is empty, not the received CustCat.
-                            mStrsql = "update AcmExtra set Cnsettlement = " & mcAcmExtra.Cnsettlement & ",NarcoLicence='" & Replace(mcAcmExtra.NarcoLicence, "'", "''") & "',ShortExpMonth=" & mcAcmExtra.ShortExpMonth & ",CustCat=" & CCCUniq & ",MICRCode='" & Replace(mcAcmExtra.MICRCode, "'", "''") & "',BankChg=" & mcAcmExtra.BankChg & ", PIN = " & mcAcmExtra.PIN & ", ReOrderDays = " & mcAcmExtra.ReOrderDays & ",GSTtype='" & Replace(mcAcmExtra.GSTType, "'", "''") & "'" & " where code = " & mdrSync("code")
+                            ' CustCat takes the local code of the CC master matching CCAltercode, or 0
+                            ' when CCAltercode is empty, not the received head-office CustCat.
+                            mStrsql = "update AcmExtra set Cnsettlement = " & mcAcmExtra.Cnsettlement & ",NarcoLicence='" & Replace(mcAcmExtra.NarcoLicence, "'", "''") & "',ShortExpMonth=" & mcAcmExtra.ShortExpMonth & ",CustCat=" & CCCUniq & ",MICRCode='" & Replace(mcAcmExtra.MICRCode, "'", "''") & "',BankChg=" & mcAcmExtra.BankChg.ToString(Globalization.CultureInfo.InvariantCulture) & ", PIN = " & mcAcmExtra.PIN & ", ReOrderDays = " & mcAcmExtra.ReOrderDays & ",GSTtype='" & Replace(mcAcmExtra.GSTType, "'", "''") & "'" & " where code = " & mdrSync("code")
 
                         End If
                         ' The reader must be closed before the update runs on the same connection
@@ -102,7 +102,7 @@ Partial Public Class FrmSync
 
                     Catch ex As Exception
                         If Not IsDBNull(mTrns) Then
-                            mTrns.Rollback()
+                            If mTrns IsNot Nothing AndAlso mTrns.Connection IsNot Nothing Then mTrns.Rollback()
                             Call CreateTextFile("Errlog_AcmExtra_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try

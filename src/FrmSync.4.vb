@@ -4,6 +4,7 @@ Partial Public Class FrmSync
     Inherits Form
 
     Private Sub GetItem()
+        Dim lFailed As Boolean
         Dim rItem As New DataMember.Items
         Dim db_Trans As SqlTransaction = Nothing
         Application.DoEvents()
@@ -33,7 +34,7 @@ Partial Public Class FrmSync
 
             rsSync.Close()
 
-            Dim myReq As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & sDate & """}"
+            Dim myReq As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(sDate, "dd-MMM-yyyy") & """}"
 
             mStrResponse = methodRequest(mUrlBranchGetItem, myReq, "POST")
 
@@ -180,14 +181,17 @@ Partial Public Class FrmSync
                         db_Trans.Commit()
 
                     Catch Excp As Exception
+                        lFailed = True
                         If IsDBNull(db_Trans) = False Then
-                            db_Trans.Rollback()
+                            If db_Trans IsNot Nothing AndAlso db_Trans.Connection IsNot Nothing Then db_Trans.Rollback()
                             CreateTextFile("Errlog_Item_" & mStatusCode.ToString & ".txt", Excp.Message)
                         End If
                     End Try
                 Next
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtItem'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtItem','" & Format(Now, "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtItem'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtItem','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
 
 
             End If

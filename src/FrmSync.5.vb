@@ -6,9 +6,10 @@ Partial Public Class FrmSync
     ''' <summary>
     ''' Pulls accounts changed since the last recorded sync date from head office and adds or
     ''' updates each one in acm, one transaction per account. The sync date moves to today only when
-    ''' the service returns at least one row.
+    ''' the service returns at least one row and no account fails.
     ''' </summary>
     Private Sub GetAcm()
+        Dim lFailed As Boolean
         Dim mAcm As DataMember.Acm
         Dim objTrans As SqlTransaction
         Dim rsTmp As SqlDataReader
@@ -50,7 +51,7 @@ Partial Public Class FrmSync
             rsTmp.Close()
             ' Builds the request body by concatenation, for example
             ' {"lSuppName":"North","lDate":"01-Apr-2016"} for branch North with that date.
-            strMsg = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & mLastFromDt & """}"
+            strMsg = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(mLastFromDt, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlBranchGetAcm, strMsg, "POST")
             ' An error status is logged and the stored date is left as it was, so the next run
             ' asks for the same window again.
@@ -225,7 +226,7 @@ Partial Public Class FrmSync
                             lngRouteID = GetAcmLookup("select code from master where altercode=@p0 and slcd = 'RT'", objTrans, mAcm.RouteCode)
                         End If
                         If mAcm.TrfAc <> "" Then
-                            TrfAcCode = GetAcmLookup("select code from acm where altercode=@p0 and slcd = 'CL' and Branchcode=@p1 and Panel = '@'", objTrans, mAcm.UPC, mAcm.BranchCode)
+                            TrfAcCode = GetAcmLookup("select code from acm where altercode=@p0 and slcd = 'CL' and Branchcode=@p1 and Panel = '@'", objTrans, mAcm.TrfAc, mAcm.BranchCode)
                         Else
                             TrfAcCode = ""
                         End If
@@ -333,8 +334,10 @@ Partial Public Class FrmSync
                         ' acmextra row durable as one unit.
                         objTrans.Commit()
                     Catch ex As Exception
+                        lFailed = True
+                        If rsTmp IsNot Nothing Then rsTmp.Close()
                         If IsDBNull(objTrans) = False Then
-                            objTrans.Rollback()
+                            If objTrans IsNot Nothing AndAlso objTrans.Connection IsNot Nothing Then objTrans.Rollback()
                             CreateTextFile("Errlog_Acm_" & mStatusCode.ToString + ".txt", ex.Message)
                         End If
                     End Try
@@ -343,9 +346,11 @@ Partial Public Class FrmSync
                 ' transaction.
                 gda.InsertUpdateDeleteRecord("update acm set dlexpiry = null where dlexpiry <= '31-Dec-2015'")
                 ' Delete then insert keeps exactly one LastSyncDtAcm row. The date becomes today's
-                ' even if some accounts failed and were rolled back above.
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtAcm'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtAcm','" & Format(Now, "dd-MMM-yyyy") & "')")
+                ' only if no account failed and was rolled back above.
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtAcm'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtAcm','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_Acm_" & mStatusCode.ToString + ".txt", ex.Message)

@@ -7,6 +7,7 @@ Partial Public Class FrmSync
     Inherits System.Windows.Forms.Form
 
     Private Sub GetMasters()
+        Dim lFailed As Boolean
         Dim drMaster As SqlDataReader, mCode As Long, dLastSyncDt As Date, mStrSuppJson As String
         Dim TA As SqlTransaction
         Application.DoEvents()
@@ -28,7 +29,7 @@ Partial Public Class FrmSync
                 dLastSyncDt = "01-Apr-2016"
             End If
             drMaster.Close()
-            mStrSuppJson = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & dLastSyncDt & """}"
+            mStrSuppJson = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(dLastSyncDt, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlBranchGetMaster, mStrSuppJson, "POST")
             If CheckStatusErr() Then
                 CreateTextFile("Errlog_Master_" & mStatusCode.ToString & ".txt", mStrResponse)
@@ -92,14 +93,18 @@ Partial Public Class FrmSync
                         gda.InsertUpdateDeleteRecord(mStrsql, TA)
                         TA.Commit()
                     Catch ex As Exception
+                        lFailed = True
+                        If drMaster IsNot Nothing Then drMaster.Close()
                         If Not IsDBNull(TA) Then
-                            TA.Rollback()
+                            If TA IsNot Nothing AndAlso TA.Connection IsNot Nothing Then TA.Rollback()
                             CreateTextFile("Errlog_Master_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
                 Next
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtMaster'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtMaster','" & Format(Now, "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtMaster'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtMaster','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_Master_" & mStatusCode.ToString & ".txt", ex.Message)

@@ -5,6 +5,7 @@ Partial Public Class FrmSync
     Inherits System.Windows.Forms.Form
 
     Private Sub GetCompany()
+        Dim lFailed As Boolean
         Dim mCompany As New DataMember.Company
         Application.DoEvents()
         TimerAPI.Interval = mInterval
@@ -29,7 +30,7 @@ Partial Public Class FrmSync
                 mLastSyncDt = "01-Apr-2016"
             End If
             gR.Close()
-            Dim mStrIn As String = "{""lSuppName"":""" + gBranchName + """,""lDate"":""" + mLastSyncDt + """}"
+            Dim mStrIn As String = "{""lSuppName"":""" + gBranchName + """,""lDate"":""" + Format(mLastSyncDt, "dd-MMM-yyyy") + """}"
             mStrResponse = methodRequest(mUrlBranchGetCompany, mStrIn, "POST")
             If CheckStatusErr() = True Then
                 CreateTextFile("Errlog_Company_" & (mStatusCode.ToString) & ".txt", mStrResponse)
@@ -159,14 +160,17 @@ Partial Public Class FrmSync
                         gda.InsertUpdateDeleteRecord(mStrsql, mSqlTrans)
                         mSqlTrans.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If Not IsDBNull(mSqlTrans) Then
-                            mSqlTrans.Rollback()
+                            If mSqlTrans IsNot Nothing AndAlso mSqlTrans.Connection IsNot Nothing Then mSqlTrans.Rollback()
                             CreateTextFile("Errlog_Company_" & (mStatusCode.ToString) & ".txt", ex.Message)
                         End If
                     End Try
                 Next
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompany'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompany','" & Format(Now(), "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompany'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompany','" & Format(Now(), "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_Company_" & (mStatusCode.ToString) & ".txt", ex.Message)
@@ -174,6 +178,7 @@ Partial Public Class FrmSync
 
     End Sub
     Private Sub GetSalt()
+        Dim lFailed As Boolean
         Dim mSalt As New DataMember.Salt
         Application.DoEvents()
         TimerAPI.Interval = mInterval
@@ -199,7 +204,7 @@ Partial Public Class FrmSync
                 mLastSyncDt = "01-Apr-2016"
             End If
             gR.Close()
-            Dim mStrIn As String = "{""lSuppName"":""" + gBranchName + """,""lDate"":""" + mLastSyncDt + """}"
+            Dim mStrIn As String = "{""lSuppName"":""" + gBranchName + """,""lDate"":""" + Format(mLastSyncDt, "dd-MMM-yyyy") + """}"
             mStrResponse = methodRequest(mUrlBranchGetSalt, mStrIn, "POST")
 
             If CheckStatusErr() = True Then
@@ -253,14 +258,17 @@ Partial Public Class FrmSync
                         gda.InsertUpdateDeleteRecord(mStrsql, mSqlTrans)
                         mSqlTrans.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If Not IsDBNull(mSqlTrans) Then
-                            mSqlTrans.Rollback()
+                            If mSqlTrans IsNot Nothing AndAlso mSqlTrans.Connection IsNot Nothing Then mSqlTrans.Rollback()
                             CreateTextFile("Errlog_Salt_" & (mStatusCode.ToString) & ".txt", mStrResponse)
                         End If
                     End Try
                 Next
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtSalt'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtSalt','" & Format(Now(), "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtSalt'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtSalt','" & Format(Now(), "dd-MMM-yyyy") & "')")
+                End If
             End If
 
         Catch ex As Exception

@@ -10,6 +10,7 @@ Partial Public Class FrmSync
     ''' and inserts or updates each one in companygroup by Code.
     ''' </summary>
     Private Sub GetCompanyGrp()
+        Dim lFailed As Boolean
         Application.DoEvents()
         TimerAPI.Interval = mInterval
         Dim dCompanyGrp As DataMember.CompanyGrp
@@ -35,7 +36,7 @@ Partial Public Class FrmSync
                 dt_app = "01-Apr-2016"
             End If
             rsTemp.Close()
-            Dim stringbody As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & dt_app & """}"
+            Dim stringbody As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(dt_app, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlBranchGetCompanyGrp, stringbody, "POST")
             ' On a status error the response body is logged and the stored sync date stays
             ' unchanged, so the next run asks for the same range again.
@@ -91,17 +92,20 @@ Partial Public Class FrmSync
                         cmdSave.ExecuteNonQuery()
                         tran.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If IsDBNull(tran) = False Then
-                            tran.Rollback()
+                            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                             CreateTextFile("Errlog_CompanyGrp_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
                 Next
                 ' Delete-then-insert keeps one LastSyncDtCompGrp row. Today's date is stored, so
                 ' the next run asks only for changes from today. This runs only when the response
-                ' held at least one record.
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompGrp'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompGrp','" & Format(Now, "dd-MMM-yyyy") & "')")
+                ' held at least one record and none of them failed.
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompGrp'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompGrp','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_CompanyGrp_" & mStatusCode.ToString & ".txt", ex.Message)
@@ -112,6 +116,7 @@ Partial Public Class FrmSync
     ''' and Errlog_GrpMst_ log files.
     ''' </summary>
     Private Sub GetGroupMst()
+        Dim lFailed As Boolean
         Application.DoEvents()
         TimerAPI.Interval = mInterval
         Dim dGroupMst As DataMember.GroupMst
@@ -134,7 +139,7 @@ Partial Public Class FrmSync
                 dt_app = "01-Apr-2016"
             End If
             rsTemp.Close()
-            Dim stringbody As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & dt_app & """}"
+            Dim stringbody As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(dt_app, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlBranchGetGroupMst, stringbody, "POST")
             If CheckStatusErr() = True Then
                 CreateTextFile("Errlog_GrpMst_" & mStatusCode.ToString & ".txt", mStrResponse)
@@ -177,14 +182,17 @@ Partial Public Class FrmSync
                         cmdSave.ExecuteNonQuery()
                         tran.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If IsDBNull(tran) = False Then
-                            tran.Rollback()
+                            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                             CreateTextFile("Errlog_GrpMst_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
                 Next
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtGrpMst'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtGrpMst','" & Format(Now, "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtGrpMst'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtGrpMst','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_GrpMst_" & mStatusCode.ToString & ".txt", ex.Message)

@@ -15,6 +15,7 @@ Partial Public Class FrmSync
     ''' after the whole batch.
     ''' </summary>
     Private Sub DS_GetCompany()
+        Dim lFailed As Boolean
 
         Dim mdt As New DataTable
         Dim gTrans As SqlClient.SqlTransaction
@@ -43,7 +44,7 @@ Partial Public Class FrmSync
             End If
 
             mDr.Close()
-            Dim mjSON As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & mFilterDt & """}"
+            Dim mjSON As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(mFilterDt, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlDSGetCompany, mjSON, "POST")
             If CheckStatusErr() = True Then
                 CreateTextFile("Errlog_DSCompany_" & mStatusCode.ToString & ".txt", mStrResponse)
@@ -79,15 +80,18 @@ Partial Public Class FrmSync
                         gTrans.Commit()
 
                     Catch ex As Exception
+                        lFailed = True
                         If IsDBNull(gTrans) = False Then
-                            gTrans.Rollback()
+                            If gTrans IsNot Nothing AndAlso gTrans.Connection IsNot Nothing Then gTrans.Rollback()
                             CreateTextFile("Errlog_DSCompany_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
                     liCnt += 1
                 Next
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompany'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompany','" & Format(Now(), "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtCompany'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtCompany','" & Format(Now(), "dd-MMM-yyyy") & "')")
+                End If
             End If
 
         Catch ex As Exception
@@ -100,6 +104,7 @@ Partial Public Class FrmSync
     ''' after the whole batch has been processed.
     ''' </summary>
     Private Sub DS_GetMasters()
+        Dim lFailed As Boolean
 
         Dim mdt As New DataTable
         Dim gTrans As SqlClient.SqlTransaction
@@ -130,7 +135,7 @@ Partial Public Class FrmSync
             End If
 
             mDr.Close()
-            Dim mjSON As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & mFilterDt & """}"
+            Dim mjSON As String = "{""lSuppName"":""" & gBranchName & """,""lDate"":""" & Format(mFilterDt, "dd-MMM-yyyy") & """}"
             mStrResponse = methodRequest(mUrlDSGetMaster, mjSON, "POST")
             If CheckStatusErr() = True Then
                 CreateTextFile("Errlog_DSMaster_" & mStatusCode.ToString & ".txt", mStrResponse)
@@ -172,16 +177,20 @@ Partial Public Class FrmSync
                         gTrans.Commit()
 
                     Catch ex As Exception
+                        lFailed = True
+                        If mDr IsNot Nothing Then mDr.Close()
                         If IsDBNull(gTrans) = False Then
-                            gTrans.Rollback()
+                            If gTrans IsNot Nothing AndAlso gTrans.Connection IsNot Nothing Then gTrans.Rollback()
                             CreateTextFile("Errlog_DSMaster_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
                     ' The counter advances for failed rows too, so progress still reaches 100.
                     liCnt += 1
                 Next
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtMaster'")
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtMaster','" & Format(Now(), "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtMaster'")
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtMaster','" & Format(Now(), "dd-MMM-yyyy") & "')")
+                End If
             End If
 
         Catch ex As Exception

@@ -306,8 +306,7 @@ Partial Public Class FrmSync
 
     Private Sub FrmSync_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         Try
-            Dim p() As Process = Process.GetProcessesByName(gAppName)
-            If p.Length > 0 Then p(0).Kill()
+            Process.GetCurrentProcess().Kill()
         Catch ex As Exception
         End Try
     End Sub
@@ -471,6 +470,7 @@ Partial Public Class FrmSync
         If Me.InvokeRequired Then
             Dim d As New ProgramStopDel(AddressOf ProgramStop)
             Me.Invoke(d, New Object() {lMessage})
+            Exit Sub
         End If
         Me.WindowState = FormWindowState.Normal
 
@@ -494,14 +494,17 @@ Partial Public Class FrmSync
         If Me.lblGreen.InvokeRequired Then
             Dim d As New SwitchDelegate(AddressOf Switch)
             Me.lblGreen.Invoke(d, New Object() {bool, lMessage})
+            Exit Sub
         End If
         If Me.lblRed.InvokeRequired Then
             Dim d As New SwitchDelegate(AddressOf Switch)
             Me.lblRed.Invoke(d, New Object() {bool, lMessage})
+            Exit Sub
         End If
         If Me.Label2.InvokeRequired Then
             Dim d As New SwitchDelegate(AddressOf Switch)
             Me.Label2.Invoke(d, New Object() {bool, lMessage})
+            Exit Sub
         End If
 
         If Not bool Then
@@ -526,6 +529,8 @@ Partial Public Class FrmSync
                 Return True
         End Select
         If mStatusCode > 400 Then Return True
+        ' Status 5 asks for the request again; once the tries are used up it is an error.
+        If mStatusCode = 5 Then Return True
     End Function
 #End Region
 

@@ -10,6 +10,7 @@ Partial Public Class FrmSync
     Inherits System.Windows.Forms.Form
 
     Private Sub DS_GetPartyRatesCompany()
+        Dim lFailed As Boolean
         Dim dt As New DataTable
         Dim indx As Integer
         Dim dR As DataRow
@@ -47,7 +48,8 @@ Partial Public Class FrmSync
                 dt = JsonConvert.DeserializeObject(Of DataTable)(mjArr.ToString())
                 ' Mark-and-sweep: every CO row is set to Acno 0 here, each row written below gets
                 ' Acno -1, and rows still at 0 afterwards were not sent and are deleted. A row
-                ' whose transaction rolled back also stays at 0.
+                ' whose transaction rolled back also stays at 0, so after a failed row nothing is
+                ' swept.
                 gda.InsertUpdateDeleteRecord("update partyrates set Acno = 0 where slcd = 'CO'")
                 For Each dR In dt.Rows
                     ' The first report above carries the row count, and these carry a percentage.
@@ -81,8 +83,9 @@ Partial Public Class FrmSync
                         End If
                         objSqlTrans.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If Not IsDBNull(objSqlTrans) Then
-                            objSqlTrans.Rollback()
+                            If objSqlTrans IsNot Nothing AndAlso objSqlTrans.Connection IsNot Nothing Then objSqlTrans.Rollback()
                             CreateTextFile("Errlog_DSPartyR_" + mStatusCode.ToString() + ".txt", ex.Message)
                         End If
                     End Try
@@ -90,7 +93,9 @@ Partial Public Class FrmSync
                 Next
                 ' This removes CO rates the service no longer sends. The reset that follows puts
                 ' Acno back to 0 for the next run.
-                gda.InsertUpdateDeleteRecord("delete from partyrates where Acno = 0 and Slcd = 'CO'")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from partyrates where Acno = 0 and Slcd = 'CO'")
+                End If
                 gda.InsertUpdateDeleteRecord("update partyrates set Acno = 0 where slcd = 'CO'")
             End If
         Catch ex As Exception
@@ -99,6 +104,7 @@ Partial Public Class FrmSync
     End Sub
 
     Private Sub DS_GetPartyRatesItem()
+        Dim lFailed As Boolean
         Dim dt As New DataTable
         Dim indx As Integer
         Dim dR As DataRow
@@ -163,15 +169,19 @@ Partial Public Class FrmSync
                         End If
                         objSqlTrans.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If Not IsDBNull(objSqlTrans) Then
-                            objSqlTrans.Rollback()
+                            If objSqlTrans IsNot Nothing AndAlso objSqlTrans.Connection IsNot Nothing Then objSqlTrans.Rollback()
                             CreateTextFile("Errlog_DSPartyR_" + mStatusCode.ToString() + ".txt", ex.Message)
                         End If
                     End Try
                     indx += 1
                 Next
-                ' This deletes IT rates not written in this run, then resets Acno.
-                gda.InsertUpdateDeleteRecord("delete from partyrates where Acno = 0 and Slcd = 'IT'")
+                ' This deletes IT rates not written in this run, unless a rate failed, then resets
+                ' Acno.
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from partyrates where Acno = 0 and Slcd = 'IT'")
+                End If
                 gda.InsertUpdateDeleteRecord("update partyrates set Acno = 0 where slcd = 'IT'")
             End If
         Catch ex As Exception

@@ -6,6 +6,7 @@ Partial Public Class FrmSync
     Inherits System.Windows.Forms.Form
 
     Private Sub WS_GetBalanceSheetGrp()
+        Dim lFailed As Boolean
         Dim vTotcnt As Integer = 1
         Dim mGrpcode As Integer = 0
         Application.DoEvents()
@@ -36,7 +37,7 @@ Partial Public Class FrmSync
             End If
             Dr.Close()
 
-            Dim mJSONString As String = "{""lSuppName"":""" + gBranchName + """,""lDate"":""" + LastSynchDt + """}"
+            Dim mJSONString As String = "{""lSuppName"":""" + gBranchName + """,""lDate"":""" + Format(LastSynchDt, "dd-MMM-yyyy") + """}"
             mStrResponse = methodRequest(mUrlWSGetBalanceSheet, mJSONString, "POST")
 
             ' Any error status is written to a log named after the status code, and nothing is
@@ -95,8 +96,9 @@ Partial Public Class FrmSync
                         mCmd.ExecuteNonQuery()
                         mLocTrans.Commit()
                     Catch ex As Exception
+                        lFailed = True
                         If IsDBNull(mLocTrans) = False Then
-                            mLocTrans.Rollback()
+                            If mLocTrans IsNot Nothing AndAlso mLocTrans.Connection IsNot Nothing Then mLocTrans.Rollback()
                             CreateTextFile("Errlog_BalSheet_" + mStatusCode.ToString + ".txt", ex.Message)
                         End If
                     End Try
@@ -104,10 +106,12 @@ Partial Public Class FrmSync
                 Next
 
                 'delete existing data
-                gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtBalSheet'")
-                ' Written after the loop whatever the per-row outcomes were, which are only
-                ' logged. The next call sends today's date as lDate.
-                gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtBalSheet','" & Format(Now, "dd-MMM-yyyy") & "')")
+                If Not lFailed Then
+                    gda.InsertUpdateDeleteRecord("delete from modulename where mCaption='LastSyncDtBalSheet'")
+                    ' Written after the loop when no row failed. The next call sends today's date
+                    ' as lDate.
+                    gda.InsertUpdateDeleteRecord("Insert into ModuleName (mCaption,Dt1) values('LastSyncDtBalSheet','" & Format(Now, "dd-MMM-yyyy") & "')")
+                End If
             End If
         Catch ex As Exception
             CreateTextFile("Errlog_BalSheet_" + mStatusCode.ToString + ".txt", ex.Message)
@@ -129,7 +133,7 @@ Partial Public Class FrmSync
         Dim mLocTrans As SqlTransaction
         Dim Dr As SqlDataReader, mCustcat As Integer
         Try
-            Dim mJSONString As String = "{""lSuppName"":""" + gBranchName + """,""lDate"":""" + mLastAcmSyncDt + """}"
+            Dim mJSONString As String = "{""lSuppName"":""" + gBranchName + """,""lDate"":""" + Format(mLastAcmSyncDt, "dd-MMM-yyyy") + """}"
             mStrResponse = methodRequest(mUrlWSGetAcmEx, mJSONString, "POST")
 
             If CheckStatusErr() = True Then
@@ -152,6 +156,14 @@ Partial Public Class FrmSync
                     Try
                         If db.State = ConnectionState.Closed Then Connect()
                         mLocTrans = db.BeginTransaction
+                        ' CustCat takes the local code of the CC master matching CCAltercode, or 0
+                        ' when CCAltercode is empty or unknown, as GetAcmExtra does.
+                        mCustcat = 0
+                        If Convert.ToString(obj.CCAltercode) <> "" Then
+                            Dim mCcCmd As New SqlCommand("select code from master with (nolock) where altercode=@CCAltercode and slcd = 'CC'", db, mLocTrans)
+                            mCcCmd.Parameters.AddWithValue("@CCAltercode", obj.CCAltercode)
+                            mCustcat = Val(mCcCmd.ExecuteScalar() & "")
+                        End If
                         ' Settings are applied only when a local Acm row matches both HoCode and
                         ' slcd. The AcmExtra row updated is the one whose code equals that Acm
                         ' code.
@@ -186,7 +198,7 @@ Partial Public Class FrmSync
                         mLocTrans.Commit()
                     Catch ex As Exception
                         If IsDBNull(mLocTrans) = False Then
-                            mLocTrans.Rollback()
+                            If mLocTrans IsNot Nothing AndAlso mLocTrans.Connection IsNot Nothing Then mLocTrans.Rollback()
                             CreateTextFile("Errlog_WSAcmExtra_" + mStatusCode.ToString + ".txt", ex.Message)
                         End If
                     End Try
@@ -219,6 +231,7 @@ Partial Public Class FrmSync
     End Sub
 
     Private Sub Recon_Send()
+        Dim lTries As Integer
         Dim vBatchSize As Integer = 1000
         Application.DoEvents()
         TimerAPI.Interval = mInterval
@@ -276,10 +289,14 @@ Partial Public Class FrmSync
                     ' Keyset paging: the next batch asks for Recid values above the last one sent,
                     ' so no row is sent twice within a run.
                     LastSlNo = dt.Rows(dt.Rows.Count - 1)("Recid").ToString
-                    ' Repeats the same request for as long as mStatusCode is 5 after the call.
+                    ' Repeats the same request, a second apart, while mStatusCode is 5 after the
+                    ' call, up to five tries in all; a status 5 still there is an error.
+                    lTries = 0
                     Do
+                        If lTries > 0 Then Threading.Thread.Sleep(1000)
                         mStrResponse = methodRequest(mUrlSTNDRecon, strJSON, "POST")
-                    Loop While mStatusCode = 5
+                        lTries += 1
+                    Loop While mStatusCode = 5 And lTries < 5
                     If CheckStatusErr() = True Then
                         CreateTextFile("Errlog_STNDReconSend_" + mStatusCode.ToString + ".txt", mStrResponse)
                         ' Leaving here skips the StndRecon update below, so every snapshot row
@@ -300,7 +317,7 @@ Partial Public Class FrmSync
                 mLocTrans.Commit()
             Catch ex As Exception
                 If IsDBNull(mLocTrans) = False Then
-                    mLocTrans.Rollback()
+                    If mLocTrans IsNot Nothing AndAlso mLocTrans.Connection IsNot Nothing Then mLocTrans.Rollback()
                 End If
             End Try
         Catch ex As Exception
@@ -316,6 +333,7 @@ Partial Public Class FrmSync
     End Sub
 
     Private Sub Recon_Receive()
+        Dim lTries As Integer
         Dim dt As New DataTable
         Dim mLocTrans As SqlTransaction
         Application.DoEvents()
@@ -357,13 +375,16 @@ Partial Public Class FrmSync
                 strJSON = New JObject(dt.Columns.Cast(Of DataColumn).Select(Function(c) New JProperty(c.ColumnName, dt.Rows(i - 1)(c.ColumnName)))).ToString(Formatting.None)
                 mVno1 = dt.Rows(i - 1)("Vno1")
                 vType = dt.Rows(i - 1)("Vtype")
-                vVdt = dt.Rows(i - 1)("Vdt")
+                vVdt = Format(dt.Rows(i - 1)("Vdt"), "dd-MMM-yyyy")
 
+                lTries = 0
                 Do
+                    If lTries > 0 Then Threading.Thread.Sleep(1000)
                     ' Wrapped in brackets so the body is an array, the same shape as the batches
                     ' Recon_Send posts.
                     mStrResponse = methodRequest(mUrlSTNDRecon, "[" & strJSON & "]", "POST")
-                Loop While mStatusCode = 5
+                    lTries += 1
+                Loop While mStatusCode = 5 And lTries < 5
                 If CheckStatusErr() = True Then
                     CreateTextFile("Errlog_STNDReconRcv_" + mStatusCode.ToString + ".txt", mStrResponse + vbCrLf + strJSON)
                     Continue For
@@ -384,7 +405,7 @@ Partial Public Class FrmSync
                 mLocTrans.Commit()
             Catch ex As Exception
                 If IsDBNull(mLocTrans) = False Then
-                    mLocTrans.Rollback()
+                    If mLocTrans IsNot Nothing AndAlso mLocTrans.Connection IsNot Nothing Then mLocTrans.Rollback()
                 End If
             End Try
         Catch ex As Exception
