@@ -58,87 +58,96 @@ Partial Public Class FrmSync
                     Try
                         If db.State = ConnectionState.Closed Then Call Connect()
                         stTran = db.BeginTransaction()
-                        dr = gda.GetRecords("select * from item with (nolock) where MatchedCodes=" & dRow("Code"), stTran)
+                        ' @p0 is the HO Code, @p1 on the fields in this order; text fields go as text, so an
+                        ' empty one is stored as ''.
+                        Dim lValues() As Object = {dRow("Code"), dRow("Name").ToString, dRow("Compcode"), dRow("Compname").ToString, dRow("Pack").ToString,
+                                dRow("VAT"), dRow("Unit"), dRow("ItCase"), dRow("Inclusive").ToString, dRow("Expiry").ToString, dRow("Status").ToString,
+                                dRow("ItemCat"), dRow("UnitType"), dRow("ItemGroup"), dRow("Barcode").ToString, dRow("HSNCode").ToString,
+                                dRow("CGST"), dRow("SGST"), dRow("IGST"), dRow("GSTCess"), dRow("TrimName").ToString, dRow("Name1").ToString,
+                                dRow("Name2").ToString, dRow("Name3").ToString, dRow("Name4").ToString, dRow("Name5").ToString, dRow("Defqty").ToString,
+                                dRow("PresReq").ToString, dRow("MaxInvQty"), dRow("FDisP"), dRow("CurrentScm").ToString, dRow("ScmTo").ToString,
+                                dRow("ScmFrom").ToString, dRow("CurrScm1"), dRow("CurrScm2"), dRow("Prate"), dRow("Srate"), dRow("Mrp")}
+                        dr = NewCommand("select * from item with (nolock) where MatchedCodes=@p0", stTran, lValues).ExecuteReader()
                         If dr.HasRows = True Then
-                            mStrsql = "update item set Name = '" & dRow.Item("Name").ToString.Replace("'", "''") & "'" _
-                                & ",Compcode=" & dRow.Item("Compcode") _
-                                & ",Compname='" & dRow.Item("Compname").ToString.Replace("'", "''") & "'" _
-                                & ",Pack='" & dRow.Item("Pack").ToString.Replace("'", "''") & "'" _
-                                & ",Vat=" & dRow.Item("VAT") _
-                                & ",Unit=" & dRow.Item("Unit") _
-                                & ",ItCase=" & dRow.Item("ItCase") _
-                                & ",Inclusive='" & dRow.Item("Inclusive").ToString.Replace("'", "''") & "'" _
-                                & ",Expiry='" & dRow.Item("Expiry").ToString.Replace("'", "''") & "'" _
-                                & ",status='" & dRow.Item("Status").ToString.Replace("'", "''") & "'" _
-                                & ",ItemCat=" & dRow.Item("ItemCat") _
-                                & ",UnitType=" & dRow.Item("UnitType") _
+                            mStrsql = "update item set Name = @p1" _
+                                & ",Compcode=@p2" _
+                                & ",Compname=@p3" _
+                                & ",Pack=@p4" _
+                                & ",Vat=@p5" _
+                                & ",Unit=@p6" _
+                                & ",ItCase=@p7" _
+                                & ",Inclusive=@p8" _
+                                & ",Expiry=@p9" _
+                                & ",status=@p10" _
+                                & ",ItemCat=@p11" _
+                                & ",UnitType=@p12" _
                                 & "" _
-                                & ",ItemGroup=" & dRow.Item("ItemGroup") _
-                                & ",Barcode='" & dRow.Item("Barcode").ToString.Replace("'", "''") & "' " _
-                                & ",HSNCode='" & dRow.Item("HSNCode").ToString.Replace("'", "''") & "'" _
-                                & ",CGST=" & dRow.Item("CGST") _
-                                & ",SGST=" & dRow.Item("SGST") _
-                                & ",IGST=" & dRow.Item("IGST") _
-                                & ",GSTCess=" & dRow.Item("GSTCess") _
-                                & ",TrimName='" & dRow.Item("TrimName").ToString.Replace("'", "''") & "'" _
-                                & ",Name1='" & dRow.Item("Name1").ToString.Replace("'", "''") & "'" _
-                                & ",Name2='" & dRow.Item("Name2").ToString.Replace("'", "''") & "'" _
-                                & ",Name3='" & dRow.Item("Name3").ToString.Replace("'", "''") & "'" _
-                                & ",Name4='" & dRow.Item("Name4").ToString.Replace("'", "''") & "'" _
-                                & ",Name5='" & dRow.Item("Name5").ToString.Replace("'", "''") & "'" _
-                                & ",Defqty='" & dRow.Item("Defqty").ToString.Replace("'", "''") & "'" _
-                                & ",PresReq='" & dRow.Item("PresReq").ToString.Replace("'", "''") & "'" _
-                                & ",MaxInvQty=" & dRow.Item("MaxInvQty").ToString _
-                                & ",Fdisp=" & dRow.Item("FDisP").ToString _
-                                & ",currentScm='" & dRow.Item("CurrentScm").ToString.Replace("'", "''") & "'" _
-                                & ",ScmTo='" & dRow.Item("ScmTo").ToString.Replace("'", "''") & "'" _
-                                & ",ScmFrom='" & dRow.Item("ScmFrom").ToString.Replace("'", "''") & "'" _
-                                & ",CurrScm1=" & dRow.Item("CurrScm1").ToString _
-                                & ",CurrScm2=" & dRow.Item("CurrScm2").ToString _
-                                & " where MatchedCodes=" & dRow.Item("Code")
+                                & ",ItemGroup=@p13" _
+                                & ",Barcode=@p14" _
+                                & ",HSNCode=@p15" _
+                                & ",CGST=@p16" _
+                                & ",SGST=@p17" _
+                                & ",IGST=@p18" _
+                                & ",GSTCess=@p19" _
+                                & ",TrimName=@p20" _
+                                & ",Name1=@p21" _
+                                & ",Name2=@p22" _
+                                & ",Name3=@p23" _
+                                & ",Name4=@p24" _
+                                & ",Name5=@p25" _
+                                & ",Defqty=@p26" _
+                                & ",PresReq=@p27" _
+                                & ",MaxInvQty=@p28" _
+                                & ",Fdisp=@p29" _
+                                & ",currentScm=@p30" _
+                                & ",ScmTo=@p31" _
+                                & ",ScmFrom=@p32" _
+                                & ",CurrScm1=@p33" _
+                                & ",CurrScm2=@p34" _
+                                & " where MatchedCodes=@p0"
                             dr.Close()
-                            gda.InsertUpdateDeleteRecord(mStrsql, stTran)
+                            NewCommand(mStrsql, stTran, lValues).ExecuteNonQuery()
 
-                            gda.InsertUpdateDeleteRecord("update item set srate=" & dRow.Item("Srate") & " where MatchedCodes=" & dRow.Item("Code"), stTran)
-                            gda.InsertUpdateDeleteRecord("update item set prate=" & dRow.Item("Prate") & " where MatchedCodes=" & dRow.Item("Code"), stTran)
-                            gda.InsertUpdateDeleteRecord("update item set mrp=" & dRow.Item("Mrp") & " where MatchedCodes=" & dRow.Item("Code"), stTran)
+                            NewCommand("update item set srate=@p36 where MatchedCodes=@p0", stTran, lValues).ExecuteNonQuery()
+                            NewCommand("update item set prate=@p35 where MatchedCodes=@p0", stTran, lValues).ExecuteNonQuery()
+                            NewCommand("update item set mrp=@p37 where MatchedCodes=@p0", stTran, lValues).ExecuteNonQuery()
 
                             If dRow.Item("PresReq").ToString = "Y" Then
-                                gda.InsertUpdateDeleteRecord("update fifo set srate=" & dRow.Item("Srate") & " where itemc in (select code from item where MatchedCodes=" & dRow.Item("Code") & ") and bqty <> 0", stTran)
+                                NewCommand("update fifo set srate=@p36 where itemc in (select code from item where MatchedCodes=@p0) and bqty <> 0", stTran, lValues).ExecuteNonQuery()
                             End If
                         Else
 
                             mCurrSNo = gda.GetRecordsCount("select isnull(max(code),0) + 1 from item", stTran)
                             mStrsql = "Insert into Item (code,name,expiry,compcode,compname,pack,vat,unit,itcase,inclusive,status,itemcat,unittype,itemgroup,prate,srate,mrp,barcode,hsncode,cgst,sgst,igst,gstcess,Trimname,Name1,Name2,Name3,Name4,Name5,MatchedCodes,saletype,BarcodeQty,Defqty,PresReq,MaxInvQty,Fdisp,currentScm,ScmTo,ScmFrom,CurrScm1,CurrScm2) values(" _
-                                & " " & mCurrSNo & ",'" & dRow.Item("Name").ToString.Replace("'", "''") & "','" & dRow.Item("Expiry").ToString.Replace("'", "''") & "'," & dRow.Item("Compcode").ToString _
-                                & ",'" & dRow.Item("Compname").ToString.Replace("'", "''") & "'" _
-                                & ",'" & dRow.Item("Pack").ToString.Replace("'", "''") & "'," & dRow.Item("Vat") _
-                                & "," & dRow.Item("Unit") _
-                                & "," & dRow.Item("ItCase") _
-                                & ",'" & dRow.Item("Inclusive").ToString.Replace("'", "''") & "','" & dRow.Item("Status").ToString.Replace("'", "''") & "'" _
-                                & "," & dRow.Item("ItemCat").ToString _
-                                & "," & dRow.Item("UnitType") _
-                                & "," & dRow.Item("ItemGroup").ToString _
-                                & "," & dRow.Item("Prate") _
-                                & "," & dRow.Item("Srate") _
-                                & "," & dRow.Item("Mrp") _
-                                & ",'" & dRow.Item("Barcode").ToString.Replace("'", "''") & "'" _
-                                & ",'" & dRow.Item("HSNCode").ToString.Replace("'", "''") & "'," & dRow.Item("CGST") _
-                                & "," & dRow.Item("SGST") _
-                                & "," & dRow.Item("IGST") _
-                                & "," & dRow.Item("GSTCess") _
-                                & ",'" & dRow.Item("TrimName").ToString.Replace("'", "''") _
-                                & "','" & dRow.Item("Name1").ToString.Replace("'", "''") _
-                                & "','" & dRow.Item("Name2").ToString.Replace("'", "''") _
-                                & "','" & dRow.Item("Name3").ToString.Replace("'", "''") _
-                                & "','" & dRow.Item("Name4").ToString.Replace("'", "''") _
-                                & "','" & dRow.Item("Name5").ToString.Replace("'", "''") _
-                                & "'," & dRow.Item("Code") _
-                                & ",1,1,'" & dRow.Item("Defqty").ToString.Replace("'", "''") & "','" & dRow.Item("PresReq").ToString.Replace("'", "''") & "'," & dRow.Item("MaxInvQty").ToString _
-                                & "," & dRow.Item("FDisP").ToString & ",'" & dRow.Item("CurrentScm").ToString.Replace("'", "''") & "','" & dRow.Item("ScmTo").ToString.Replace("'", "''") _
-                                & "','" & dRow.Item("ScmFrom").ToString.Replace("'", "''") & "'," & dRow.Item("CurrScm1").ToString & "," & dRow.Item("CurrScm2").ToString & ")"
+                                & " " & mCurrSNo & ",@p1,@p9,@p2" _
+                                & ",@p3" _
+                                & ",@p4,@p5" _
+                                & ",@p6" _
+                                & ",@p7" _
+                                & ",@p8,@p10" _
+                                & ",@p11" _
+                                & ",@p12" _
+                                & ",@p13" _
+                                & ",@p35" _
+                                & ",@p36" _
+                                & ",@p37" _
+                                & ",@p14" _
+                                & ",@p15,@p16" _
+                                & ",@p17" _
+                                & ",@p18" _
+                                & ",@p19" _
+                                & ",@p20" _
+                                & ",@p21" _
+                                & ",@p22" _
+                                & ",@p23" _
+                                & ",@p24" _
+                                & ",@p25" _
+                                & ",@p0" _
+                                & ",1,1,@p26,@p27,@p28" _
+                                & ",@p29,@p30,@p31" _
+                                & ",@p32,@p33,@p34)"
                             dr.Close()
-                            gda.InsertUpdateDeleteRecord(mStrsql, stTran)
+                            NewCommand(mStrsql, stTran, lValues).ExecuteNonQuery()
                         End If
                         stTran.Commit()
                     Catch ex As Exception

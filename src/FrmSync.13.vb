@@ -67,20 +67,27 @@ Partial Public Class FrmSync
           Try
             If db.State = ConnectionState.Closed Then Connect()
             tnx = db.BeginTransaction
-            dr = gda.GetRecords("select * from company with (nolock) where Altercode='" & pvd.Altercode.ToString & "'", tnx)
+            ' @p0 is the Altercode, @p1 on the fields in this order.
+            Dim lValues() As Object = {pvd.Altercode, pvd.Name, pvd.Shortname, pvd.Address, pvd.Address1, pvd.Address2, pvd.Telephone, pvd.Telephone1,
+                pvd.Ptax, pvd.Psc, pvd.ContactPerson1, pvd.ContactPerson2, pvd.Contact1Mobile, pvd.Contact2Mobile, pvd.Email, pvd.Status, pvd.Expiry,
+                pvd.Dori, pvd.Generic, pvd.SCDis, pvd.Ssc, pvd.Stax, pvd.Addsc, pvd.TrimName, pvd.InvPrintOrder, pvd.FDisP, pvd.VAT, pvd.Inclusive,
+                pvd.SaleDisOnTR, pvd.SeriesLock, pvd.BrExpLock, pvd.MTag, pvd.MinGP, pvd.RateDiffCNdt, pvd.PwdProtect, pvd.LockAIOCD, pvd.LockIMS,
+                pvd.Dis, pvd.DisFM, pvd.CompGroup, pvd.LockBilling, pvd.Gdn, pvd.Website, pvd.MailSchedule, pvd.DivWiseMail, pvd.SyncIdMod,
+                pvd.BoxConv, pvd.MaxDueLimit, pvd.SyncNo, pvd.MinPurMargin, pvd.Flag, pvd.SyncTag}
+            dr = NewCommand("select * from company with (nolock) where Altercode=@p0", tnx, lValues).ExecuteReader()
             If dr.HasRows Then
               'update
-              mStrsql = "update Company set Name = '" & pvd.Name & "',Shortname='" & pvd.Shortname & "',Address='" & pvd.Address & "',Address1='" & pvd.Address1 & "'," _
-                                                     & "Address2='" & pvd.Address2 & "',Telephone='" & pvd.Telephone & "',Telephone1='" & pvd.Telephone1 & "',Ptax=" & pvd.Ptax & "," _
-                                                     & "Psc=" & pvd.Psc & ",ContactPerson1='" & pvd.ContactPerson1 & "',ContactPerson2='" & pvd.ContactPerson2 & "'," _
-                                                     & "Contact1Mobile='" & pvd.Contact1Mobile & "',Contact2Mobile='" & pvd.Contact2Mobile & "',Email='" & pvd.Email & "',Status='" & pvd.Status & "'," _
-                                                     & "Expiry='" & pvd.Expiry & "',dori='" & pvd.Dori & "',Generic='" & pvd.Generic & "',SCDis='" & pvd.SCDis & "',Ssc=" & pvd.Ssc & "," _
-                                                     & "Stax=" & pvd.Stax & ",addsc='" & pvd.Addsc & "',Trimname='" & pvd.TrimName & "',InvPrintOrder=" & pvd.InvPrintOrder & ",FDisP=" & pvd.FDisP & "," _
-                                                     & "VAT=" & pvd.VAT & ",Inclusive='" & pvd.Inclusive & "',SaleDisOnTR='" & pvd.SaleDisOnTR & "',SeriesLock='" & pvd.SeriesLock & "',BrExpLock=" & pvd.BrExpLock & "," _
-                                                     & "mTag='" & pvd.MTag & "',MinGP=" & pvd.MinGP & ",RateDiffCNdt='" & pvd.RateDiffCNdt & "',PwdProtect='" & pvd.PwdProtect & "',LockAIOCD='" & pvd.LockAIOCD & "',LockIMS='" & pvd.LockIMS & "'," _
-                                                     & "Dis=" & pvd.Dis & ",DisFM='" & pvd.DisFM & "',CompGroup=" & pvd.CompGroup & ",LockBilling='" & pvd.LockBilling & "',Gdn=" & pvd.Gdn & ",Website='" & pvd.Website & "'," _
-                                                     & "MailSchedule='" & pvd.MailSchedule & "',DivWiseMail='" & pvd.DivWiseMail & "',SyncIdMod=" & pvd.SyncIdMod & ",BoxConv='" & pvd.BoxConv & "',SuppCode=0,MaxDueLimit=" & pvd.MaxDueLimit & ",SyncNo=" & pvd.SyncNo & "," _
-                                                     & "MinPurMargin=" & pvd.MinPurMargin & ",Flag='" & pvd.Flag & "',SyncTag='' where Altercode='" & pvd.Altercode.ToString & "'"
+              mStrsql = "update Company set Name = @p1,Shortname=@p2,Address=@p3,Address1=@p4," _
+                                                     & "Address2=@p5,Telephone=@p6,Telephone1=@p7,Ptax=@p8," _
+                                                     & "Psc=@p9,ContactPerson1=@p10,ContactPerson2=@p11," _
+                                                     & "Contact1Mobile=@p12,Contact2Mobile=@p13,Email=@p14,Status=@p15," _
+                                                     & "Expiry=@p16,dori=@p17,Generic=@p18,SCDis=@p19,Ssc=@p20," _
+                                                     & "Stax=@p21,addsc=@p22,Trimname=@p23,InvPrintOrder=@p24,FDisP=@p25," _
+                                                     & "VAT=@p26,Inclusive=@p27,SaleDisOnTR=@p28,SeriesLock=@p29,BrExpLock=@p30," _
+                                                     & "mTag=@p31,MinGP=@p32,RateDiffCNdt=@p33,PwdProtect=@p34,LockAIOCD=@p35,LockIMS=@p36," _
+                                                     & "Dis=@p37,DisFM=@p38,CompGroup=@p39,LockBilling=@p40,Gdn=@p41,Website=@p42," _
+                                                     & "MailSchedule=@p43,DivWiseMail=@p44,SyncIdMod=@p45,BoxConv=@p46,SuppCode=0,MaxDueLimit=@p47,SyncNo=@p48," _
+                                                     & "MinPurMargin=@p49,Flag=@p50,SyncTag='' where Altercode=@p0"
             Else
 
               'insert 
@@ -89,20 +96,20 @@ Partial Public Class FrmSync
                                            & ",Contact1Mobile,Contact2Mobile,Email,Status,Expiry,dori,Generic,SCDis,Ssc,Stax,addsc,TrimName,InvPrintOrder,FDisP,VAT" _
                                            & ",Inclusive,SaleDisOnTR,SeriesLock,BrExpLock,mTag,MinGP,SyncTag,RateDiffCNdt,PwdProtect,LockAIOCD,LockIMS,Dis,DisFM,CompGroup" _
                                            & ",LockBilling,Gdn,Website,MailSchedule,DivWiseMail,SyncIdMod,BoxConv,SuppCode,MaxDueLimit,SyncNo,MinPurMargin,Flag) values( " & mCode & _
-                                           ",'" & pvd.Altercode & "','" & pvd.Name & "','" & pvd.Shortname & "','" & pvd.Address & "','" & pvd.Address1 & "','" & pvd.Address2 & "','" & pvd.Telephone & "'" &
-                                           ",'" & pvd.Telephone1 & "'," & pvd.Ptax & "," & pvd.Psc & ",'" & pvd.ContactPerson1 & "','" & pvd.ContactPerson2 & "','" & pvd.Contact1Mobile & "','" & pvd.Contact2Mobile & "'" &
-                                           ",'" & pvd.Email & "','" & pvd.Status & "','" & pvd.Expiry & "','" & pvd.Dori & "','" & pvd.Generic & "','" & pvd.SCDis & "'," & pvd.Ssc & "," & pvd.Stax &
-                                           ",'" & pvd.Addsc & "','" & pvd.TrimName & "'," & pvd.InvPrintOrder & "," & pvd.FDisP & "," & pvd.VAT & ",'" & pvd.Inclusive & "','" & pvd.SaleDisOnTR & "'" &
-                                           ",'" & pvd.SeriesLock & "'," & pvd.BrExpLock & ",'" & pvd.MTag & "'," & pvd.MinGP & ",'" & pvd.SyncTag & "','" & pvd.RateDiffCNdt & "','" & pvd.PwdProtect & "','" & pvd.LockAIOCD & "','" & pvd.LockIMS & "'," & pvd.Dis &
-                                           ",'" & pvd.DisFM & "'," & pvd.CompGroup & ",'" & pvd.LockBilling & "'," & pvd.Gdn & ",'" & pvd.Website & "','" & pvd.MailSchedule & "','" & pvd.DivWiseMail & "'" &
-                                           "," & pvd.SyncIdMod & ",'" & pvd.BoxConv & "',0," & pvd.MaxDueLimit & "," & pvd.SyncNo & "," & pvd.MinPurMargin & ",'" & pvd.Flag & "')"
+                                           ",@p0,@p1,@p2,@p3,@p4,@p5,@p6" &
+                                           ",@p7,@p8,@p9,@p10,@p11,@p12,@p13" &
+                                           ",@p14,@p15,@p16,@p17,@p18,@p19,@p20,@p21" &
+                                           ",@p22,@p23,@p24,@p25,@p26,@p27,@p28" &
+                                           ",@p29,@p30,@p31,@p32,@p51,@p33,@p34,@p35,@p36,@p37" &
+                                           ",@p38,@p39,@p40,@p41,@p42,@p43,@p44" &
+                                           ",@p45,@p46,0,@p47,@p48,@p49,@p50)"
             End If
             dr.Close()
 
-            gda.InsertUpdateDeleteRecord(mStrsql, tnx, 0)
+            NewCommand(mStrsql, tnx, lValues).ExecuteNonQuery()
             tnx.Commit()
           Catch ex As Exception
-              lFailed = True
+            lFailed = True
             If Not IsDBNull(tnx) Then
               If tnx IsNot Nothing AndAlso tnx.Connection IsNot Nothing Then tnx.Rollback()
               CreateTextFile("Errlog_WSCompany_" & mStatusCode.ToString & ".txt", mStrsql & vbCrLf & ex.Message)
@@ -183,24 +190,26 @@ Partial Public Class FrmSync
             If db.State = ConnectionState.Closed Then Connect()
             tnx = db.BeginTransaction
 
-            dr = gda.GetRecords("select * from salt with (nolock) where code=" & pvd.Code, tnx)
+            ' @p0 is the Code, @p1 on the fields in this order.
+            Dim lValues() As Object = {pvd.Code, pvd.Name, pvd.Altercode, pvd.TrimName, pvd.PresReq, pvd.Status, pvd.SaltType, pvd.Flag}
+            dr = NewCommand("select * from salt with (nolock) where code=@p0", tnx, lValues).ExecuteReader()
             If dr.HasRows Then
               'update
-              mStrsql = "update salt set Name = '" & pvd.Name & "',Trimname='" & pvd.TrimName & "',PresReq='" & pvd.PresReq & "',status='" & pvd.Status & "'," _
-                                        & "SaltType='" & pvd.SaltType & "',Flag='" & pvd.Flag & "',SyncTag='',TaxExempted='N' where code=" & pvd.Code
+              mStrsql = "update salt set Name = @p1,Trimname=@p3,PresReq=@p4,status=@p5," _
+                                        & "SaltType=@p6,Flag=@p7,SyncTag='',TaxExempted='N' where code=@p0"
             Else
               'insert 
               mStrsql = "Insert into salt (Code,Name,Altercode,TrimName,PresReq,Status,SaltType,Flag,TaxExempted) values( " _
-                                        & pvd.Code & ",'" & pvd.Name & "','" & pvd.Altercode & "','" & pvd.TrimName & "','" & pvd.PresReq _
-                                        & "','" & pvd.Status & "','" & pvd.SaltType & "','" & pvd.Flag & "','N')"
+                                        & "@p0,@p1,@p2,@p3,@p4" _
+                                        & ",@p5,@p6,@p7,'N')"
 
             End If
             dr.Close()
 
-            gda.InsertUpdateDeleteRecord(mStrsql, tnx, 0)
+            NewCommand(mStrsql, tnx, lValues).ExecuteNonQuery()
             tnx.Commit()
           Catch ex As Exception
-              lFailed = True
+            lFailed = True
             If Not IsDBNull(tnx) Then
               If tnx IsNot Nothing AndAlso tnx.Connection IsNot Nothing Then tnx.Rollback()
               CreateTextFile("Errlog_WSSalt_" & mStatusCode.ToString & ".txt", mStrsql & vbCrLf & ex.Message)

@@ -80,171 +80,184 @@ Partial Public Class FrmSync
                         vTrans = db.BeginTransaction
 
 
-                        drT = gda.GetRecords("select * from item with (nolock) where MatchedCodes=" & citems.Code, vTrans)
+                        ' @p0 is the HO Code, @p1 on the fields in this order.
+                        Dim lValues() As Object = {citems.Code, citems.Name, citems.Compcode, citems.Compname, citems.Pack, citems.ChainUnit, citems.Expiry,
+                            citems.Generic, citems.Saltcode, citems.Scm1, citems.Scm2, citems.Saletype, citems.Status, citems.Vdt, citems.Box,
+                            citems.FDis, citems.FDisP, citems.TrimName, citems.PresReq, citems.VAT, citems.Margin, citems.MinQty, citems.MaxQty,
+                            citems.ItCase, citems.Pic, citems.TaxonMrp, citems.ScmPer, citems.VATonSrate, citems.UnitType, citems.DisContinue,
+                            citems.MfgBy, citems.MinGP, citems.LockScm, citems.FullName, citems.AbrvName, citems.UPCCode, citems.RackNo,
+                            citems.SBU, citems.LockBilling, citems.CompUPC, citems.ItemType, citems.UserID, citems.Name1, citems.Name2,
+                            citems.Name3, citems.Name4, citems.Name5, citems.Flag, citems.ItemGroup, citems.Substitute, citems.HSNCode,
+                            citems.IGST, citems.CGST, citems.SGST, citems.Strength, citems.Saltcode1, citems.Strength1, citems.Saltcode2,
+                            citems.Strength2, citems.Saltcode3, citems.Strength3, citems.Saltcode4, citems.Strength4, citems.Saltcode5,
+                            citems.Strength5, citems.MaxInvQty, citems.ScmFrom, citems.ScmTo, citems.CurrentScm, citems.ItemCat, citems.Barcode,
+                            citems.Prate, citems.Srate, citems.Wsrate, citems.Splrate, citems.Mrp, citems.TRate, citems.IWeight, citems.CostWFQ,
+                            citems.Costrate}
+                        drT = NewCommand("select * from item with (nolock) where MatchedCodes=@p0", vTrans, lValues).ExecuteReader()
                         If drT.HasRows Then
-                            mStrsql = "update item set Name = " & Chr(39) & citems.Name.ToString & Chr(39) _
-                                & ",Compcode=" & citems.Compcode.ToString _
-                                & ",Compname=" & Chr(39) & citems.Compname.ToString & Chr(39) _
-                                & ",Pack=" & Chr(39) & citems.Pack.ToString & Chr(39) _
-                                & ",Unit=" & citems.ChainUnit _
-                                & ",Expiry=" & Chr(39) & citems.Expiry.ToString & Chr(39) _
-                                & ",Generic=" & Chr(39) & citems.Generic.ToString & Chr(39) _
-                                & ",Saltcode=" & citems.Saltcode.ToString _
-                                & ",Scm1=" & citems.Scm1.ToString _
-                                & ",Scm2=" & citems.Scm2.ToString _
-                                & ",Saletype=" & citems.Saletype.ToString _
-                                & ",status=" & Chr(39) & citems.Status.ToString & Chr(39) _
-                                & ",vdt=" & Chr(39) & citems.Vdt.ToString & Chr(39) _
-                                & ",Box=" & citems.Box.ToString _
-                                & ",Fdis=" & Chr(39) & citems.FDis.ToString & Chr(39) _
-                                & ",FDisP=" & Chr(39) & citems.FDisP.ToString & Chr(39) _
-                                & ",Trimname=" & Chr(39) & citems.TrimName.ToString & Chr(39) _
-                                & ",PresReq=" & Chr(39) & citems.PresReq.ToString & Chr(39) _
-                                & ",Vat=" & citems.VAT.ToString _
-                                & ",Margin=" & citems.Margin.ToString _
-                                & ",MinQty=" & citems.MinQty.ToString _
-                                & ",MaxQty=" & citems.MaxQty.ToString _
-                                & ",ItCase=" & citems.ItCase.ToString _
-                                & ",Pic=" & Chr(39) & citems.Pic.ToString & Chr(39) _
-                                & ",TaxonMrp=" & Chr(39) & citems.TaxonMrp.ToString & Chr(39) _
-                                & ",ScmPer=" & citems.ScmPer.ToString _
-                                & ",VatonSrate=" & Chr(39) & citems.VATonSrate.ToString & Chr(39) _
-                                & ",UnitType=" & citems.UnitType.ToString _
-                                & ",DisContinue=" & Chr(39) & citems.DisContinue.ToString & Chr(39) _
-                                & ",MfgBy=" & Chr(39) & citems.MfgBy.ToString & Chr(39) _
-                                & ",MinGP=" & Chr(39) & citems.MinGP.ToString & Chr(39) _
-                                & ",LockScm=" & Chr(39) & citems.LockScm.ToString & Chr(39) _
-                                & ",FullName=" & Chr(39) & citems.FullName.ToString & Chr(39) _
-                                & ",AbrvName=" & Chr(39) & citems.AbrvName.ToString & Chr(39) _
-                                & ",UPCCode=" & Chr(39) & citems.UPCCode.ToString & Chr(39) _
-                                & ",RackNo=" & Chr(39) & citems.RackNo.ToString & Chr(39) _
-                                & ",SBU=" & citems.SBU.ToString _
-                                & ",LockBilling=" & Chr(39) & citems.LockBilling.ToString & Chr(39) _
-                                & ",CompUPC=" & Chr(39) & citems.CompUPC.ToString & Chr(39) _
-                                & ",ItemType=" & Chr(39) & citems.ItemType.ToString & Chr(39) _
-                                & ",UserId=" & Chr(39) & citems.UserID.ToString & Chr(39) _
-                                & ",Name1=" & Chr(39) & citems.Name1.ToString & Chr(39) _
-                                & ",Name2=" & Chr(39) & citems.Name2.ToString & Chr(39) _
-                                & ",Name3=" & Chr(39) & citems.Name3.ToString & Chr(39) _
-                                & ",Name4=" & Chr(39) & citems.Name4.ToString & Chr(39) _
-                                & ",Name5=" & Chr(39) & citems.Name5.ToString & Chr(39) _
-                                & ",Flag=" & Chr(39) & citems.Flag.ToString & Chr(39) _
-                                & ",ItemGroup=" & Chr(39) & citems.ItemGroup.ToString & Chr(39) _
-                                & ",Substitute=" & Chr(39) & citems.Substitute.ToString & Chr(39) _
+                            mStrsql = "update item set Name = @p1" _
+                                & ",Compcode=@p2" _
+                                & ",Compname=@p3" _
+                                & ",Pack=@p4" _
+                                & ",Unit=@p5" _
+                                & ",Expiry=@p6" _
+                                & ",Generic=@p7" _
+                                & ",Saltcode=@p8" _
+                                & ",Scm1=@p9" _
+                                & ",Scm2=@p10" _
+                                & ",Saletype=@p11" _
+                                & ",status=@p12" _
+                                & ",vdt=@p13" _
+                                & ",Box=@p14" _
+                                & ",Fdis=@p15" _
+                                & ",FDisP=@p16" _
+                                & ",Trimname=@p17" _
+                                & ",PresReq=@p18" _
+                                & ",Vat=@p19" _
+                                & ",Margin=@p20" _
+                                & ",MinQty=@p21" _
+                                & ",MaxQty=@p22" _
+                                & ",ItCase=@p23" _
+                                & ",Pic=@p24" _
+                                & ",TaxonMrp=@p25" _
+                                & ",ScmPer=@p26" _
+                                & ",VatonSrate=@p27" _
+                                & ",UnitType=@p28" _
+                                & ",DisContinue=@p29" _
+                                & ",MfgBy=@p30" _
+                                & ",MinGP=@p31" _
+                                & ",LockScm=@p32" _
+                                & ",FullName=@p33" _
+                                & ",AbrvName=@p34" _
+                                & ",UPCCode=@p35" _
+                                & ",RackNo=@p36" _
+                                & ",SBU=@p37" _
+                                & ",LockBilling=@p38" _
+                                & ",CompUPC=@p39" _
+                                & ",ItemType=@p40" _
+                                & ",UserId=@p41" _
+                                & ",Name1=@p42" _
+                                & ",Name2=@p43" _
+                                & ",Name3=@p44" _
+                                & ",Name4=@p45" _
+                                & ",Name5=@p46" _
+                                & ",Flag=@p47" _
+                                & ",ItemGroup=@p48" _
+                                & ",Substitute=@p49" _
                                 & ",Iweight=-1" _
-                                & ",HSNCode=" & Chr(39) & citems.HSNCode.ToString & Chr(39) _
-                                & ",IGST=" & citems.IGST.ToString _
-                                & ",CGST=" & citems.CGST.ToString _
-                                & ",SGST=" & citems.SGST.ToString _
-                                & ",Strength=" & Chr(39) & citems.Strength.ToString & Chr(39) _
-                                & ",saltcode1=" & citems.Saltcode1.ToString _
-                                & ",Strength1=" & Chr(39) & citems.Strength1.ToString & Chr(39) _
-                                & ",saltcode2=" & citems.Saltcode2.ToString _
-                                & " ,Strength2=" & Chr(39) & citems.Strength2.ToString & Chr(39) _
-                                & ",saltcode3=" & citems.Saltcode3.ToString _
-                                & ",Strength3=" & Chr(39) & citems.Strength3.ToString & Chr(39) _
-                                & ",Saltcode4=" & citems.Saltcode4.ToString _
-                                & ",Strength4=" & Chr(39) & citems.Strength4.ToString & Chr(39) _
-                                & ",Saltcode5=" & citems.Saltcode5.ToString _
-                                & ",Strength5=" & Chr(39) & citems.Strength5.ToString & Chr(39) _
-                                & ",MaxInvQty=" & citems.MaxInvQty.ToString _
-                                & ",ScmFrom=" & Chr(39) & citems.ScmFrom.ToString & Chr(39) _
-                                & ",ScmTo=" & Chr(39) & citems.ScmTo.ToString & Chr(39) _
-                                & ",CurrentScm=" & Chr(39) & citems.CurrentScm.ToString & Chr(39) _
-                                & ",ChainUnit=" & citems.ChainUnit _
-                                & ",ItemCat=" & citems.ItemCat _
-                                & " where MatchedCodes = " & citems.Code
+                                & ",HSNCode=@p50" _
+                                & ",IGST=@p51" _
+                                & ",CGST=@p52" _
+                                & ",SGST=@p53" _
+                                & ",Strength=@p54" _
+                                & ",saltcode1=@p55" _
+                                & ",Strength1=@p56" _
+                                & ",saltcode2=@p57" _
+                                & " ,Strength2=@p58" _
+                                & ",saltcode3=@p59" _
+                                & ",Strength3=@p60" _
+                                & ",Saltcode4=@p61" _
+                                & ",Strength4=@p62" _
+                                & ",Saltcode5=@p63" _
+                                & ",Strength5=@p64" _
+                                & ",MaxInvQty=@p65" _
+                                & ",ScmFrom=@p66" _
+                                & ",ScmTo=@p67" _
+                                & ",CurrentScm=@p68" _
+                                & ",ChainUnit=@p5" _
+                                & ",ItemCat=@p69" _
+                                & " where MatchedCodes = @p0"
 
                             drT.Close()
-                            gda.InsertUpdateDeleteRecord(mStrsql, vTrans)
+                            NewCommand(mStrsql, vTrans, lValues).ExecuteNonQuery()
                         Else
                             drT.Close()
                             mCode = gda.GetRecordsCount("select isnull(max(code),0) + 1 from item", vTrans)
 
                             mStrsql = "Insert into Item (code,Barcode,name,Compcode,Compname,Pack,Unit,Expiry,Generic,Saltcode,Prate,Srate,Saletype,Wsrate,status,Vdt,splrate,Mrp,Box,FDis,FDisP,TrimName,PresReq,VAT,Margin,MinQty,MaxQty,ItCase,TRate,Pic,TaxonMrp,ScmPer,IWeight,VATonSrate,UnitType,DisContinue,MfgBy,MinGP,LockScm,FullName,CostWFQ,AbrvName,UPCCode,RackNo,SBU,LockBilling,CompUPC,ItemType,UserID,Name1,Name2,Name3,Name4,Name5,Flag,ItemGroup,Costrate,substitute,division,HSNCode,IGST,CGST,SGST,Strength,saltcode1,Strength1,saltcode2,Strength2,saltcode3,Strength3,Saltcode4,Strength4,Saltcode5,Strength5,MaxInvQty,ScmFrom,ScmTo,CurrentScm,ChainUnit,MatchedCodes,ItemCat) " _
                                     & "values( " & mCode _
-                                    & "," & Chr(39) & citems.Barcode.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.Name.ToString & Chr(39) _
-                                    & "," & citems.Compcode.ToString _
-                                    & "," & Chr(39) & citems.Compname.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.Pack.ToString & Chr(39) _
-                                    & "," & citems.ChainUnit _
-                                    & "," & Chr(39) & citems.Expiry.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.Generic.ToString & Chr(39) _
-                                    & "," & citems.Saltcode.ToString _
-                                    & "," & citems.Prate.ToString _
-                                    & "," & citems.Srate.ToString _
-                                    & "," & citems.Saletype.ToString _
-                                    & "," & citems.Wsrate.ToString _
-                                    & "," & Chr(39) & citems.Status.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.Vdt.ToString & Chr(39) _
-                                    & "," & citems.Splrate.ToString _
-                                    & "," & citems.Mrp.ToString _
-                                    & "," & citems.Box.ToString _
-                                    & "," & Chr(39) & citems.FDis.ToString & Chr(39) _
-                                    & "," & citems.FDisP.ToString _
-                                    & "," & Chr(39) & citems.TrimName.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.PresReq.ToString & Chr(39) _
-                                    & "," & citems.VAT.ToString _
-                                    & "," & citems.Margin.ToString _
-                                    & "," & citems.MinQty.ToString _
-                                    & "," & citems.MaxQty.ToString _
-                                    & "," & citems.ItCase.ToString _
-                                    & "," & citems.TRate.ToString _
-                                    & "," & Chr(39) & citems.Pic.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.TaxonMrp.ToString & Chr(39) _
-                                    & "," & citems.ScmPer.ToString _
-                                    & "," & citems.IWeight.ToString _
-                                    & "," & Chr(39) & citems.VATonSrate.ToString & Chr(39) _
-                                    & "," & citems.UnitType.ToString _
-                                    & "," & Chr(39) & citems.DisContinue.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.MfgBy.ToString & Chr(39) _
-                                    & "," & citems.MinGP.ToString _
-                                    & "," & Chr(39) & citems.LockScm.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.FullName.ToString & Chr(39) _
-                                    & "," & citems.CostWFQ.ToString _
-                                    & "," & Chr(39) & citems.AbrvName.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.UPCCode.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.RackNo.ToString & Chr(39) _
-                                    & "," & citems.SBU.ToString _
-                                    & "," & Chr(39) & citems.LockBilling.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.CompUPC.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.ItemType.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.UserID.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.Name1.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.Name2.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.Name3.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.Name4.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.Name5.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.Flag.ToString & Chr(39) _
-                                    & "," & citems.ItemGroup.ToString _
-                                    & "," & citems.Costrate.ToString _
-                                    & "," & Chr(39) & citems.Substitute.ToString & Chr(39) _
+                                    & ",@p70" _
+                                    & ",@p1" _
+                                    & ",@p2" _
+                                    & ",@p3" _
+                                    & ",@p4" _
+                                    & ",@p5" _
+                                    & ",@p6" _
+                                    & ",@p7" _
+                                    & ",@p8" _
+                                    & ",@p71" _
+                                    & ",@p72" _
+                                    & ",@p11" _
+                                    & ",@p73" _
+                                    & ",@p12" _
+                                    & ",@p13" _
+                                    & ",@p74" _
+                                    & ",@p75" _
+                                    & ",@p14" _
+                                    & ",@p15" _
+                                    & ",@p16" _
+                                    & ",@p17" _
+                                    & ",@p18" _
+                                    & ",@p19" _
+                                    & ",@p20" _
+                                    & ",@p21" _
+                                    & ",@p22" _
+                                    & ",@p23" _
+                                    & ",@p76" _
+                                    & ",@p24" _
+                                    & ",@p25" _
+                                    & ",@p26" _
+                                    & ",@p77" _
+                                    & ",@p27" _
+                                    & ",@p28" _
+                                    & ",@p29" _
+                                    & ",@p30" _
+                                    & ",@p31" _
+                                    & ",@p32" _
+                                    & ",@p33" _
+                                    & ",@p78" _
+                                    & ",@p34" _
+                                    & ",@p35" _
+                                    & ",@p36" _
+                                    & ",@p37" _
+                                    & ",@p38" _
+                                    & ",@p39" _
+                                    & ",@p40" _
+                                    & ",@p41" _
+                                    & ",@p42" _
+                                    & ",@p43" _
+                                    & ",@p44" _
+                                    & ",@p45" _
+                                    & ",@p46" _
+                                    & ",@p47" _
+                                    & ",@p48" _
+                                    & ",@p79" _
+                                    & ",@p49" _
                                     & "," & Chr(39) & "00" & Chr(39) _
-                                    & "," & Chr(39) & citems.HSNCode.ToString & Chr(39) _
-                                    & "," & citems.IGST.ToString _
-                                    & "," & citems.CGST.ToString _
-                                    & "," & citems.SGST.ToString _
-                                    & "," & Chr(39) & citems.Strength.ToString & Chr(39) _
-                                    & "," & citems.Saltcode1.ToString _
-                                    & "," & Chr(39) & citems.Strength1.ToString & Chr(39) _
-                                    & "," & citems.Saltcode2.ToString _
-                                    & "," & Chr(39) & citems.Strength2.ToString & Chr(39) _
-                                    & "," & citems.Saltcode3.ToString _
-                                    & "," & Chr(39) & citems.Strength3.ToString & Chr(39) _
-                                    & "," & citems.Saltcode4.ToString _
-                                    & "," & Chr(39) & citems.Strength4.ToString & Chr(39) _
-                                    & "," & citems.Saltcode5.ToString _
-                                    & "," & Chr(39) & citems.Strength5.ToString & Chr(39) _
-                                    & "," & citems.MaxInvQty.ToString _
-                                    & "," & Chr(39) & citems.ScmFrom.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.ScmTo.ToString & Chr(39) _
-                                    & "," & Chr(39) & citems.CurrentScm.ToString & Chr(39) _
-                                    & "," & citems.ChainUnit _
-                                    & "," & citems.Code _
-                                    & "," & citems.ItemCat _
+                                    & ",@p50" _
+                                    & ",@p51" _
+                                    & ",@p52" _
+                                    & ",@p53" _
+                                    & ",@p54" _
+                                    & ",@p55" _
+                                    & ",@p56" _
+                                    & ",@p57" _
+                                    & ",@p58" _
+                                    & ",@p59" _
+                                    & ",@p60" _
+                                    & ",@p61" _
+                                    & ",@p62" _
+                                    & ",@p63" _
+                                    & ",@p64" _
+                                    & ",@p65" _
+                                    & ",@p66" _
+                                    & ",@p67" _
+                                    & ",@p68" _
+                                    & ",@p5" _
+                                    & ",@p0" _
+                                    & ",@p69" _
                                     & ")"
-                            gda.InsertUpdateDeleteRecord(mStrsql, vTrans)
+                            NewCommand(mStrsql, vTrans, lValues).ExecuteNonQuery()
                         End If
 
                         vTrans.Commit()
@@ -338,62 +351,67 @@ Partial Public Class FrmSync
 
                         vTrans = db.BeginTransaction
 
-                        drT = gda.GetRecords("select * from master with (nolock) where code=" & cMaster.Code, vTrans)
+                        ' @p0 is the HO Code, @p1 on the fields in this order.
+                        Dim lValues() As Object = {cMaster.Code, cMaster.Name, cMaster.Altercode, cMaster.Address, cMaster.Address1, cMaster.Address2, cMaster.Mobile,
+                            cMaster.Email, cMaster.Status, cMaster.TrimName, cMaster.Telephone, cMaster.Telephone1, cMaster.Transport,
+                            cMaster.LockDate, cMaster.Under, cMaster.BranchCode, cMaster.MasterType, cMaster.MonthlyTarget, cMaster.FldDec1,
+                            cMaster.FldDec2, cMaster.IGST, cMaster.CGST, cMaster.SGST, cMaster.Slcd}
+                        drT = NewCommand("select * from master with (nolock) where code=@p0", vTrans, lValues).ExecuteReader()
                         If drT.HasRows Then
-                            mStrsql = "update Master set Name = " & Chr(39) & cMaster.Name & Chr(39) _
-                                      & ",Altercode = " & Chr(39) & cMaster.Altercode & Chr(39) _
-                                      & ",Address=" & Chr(39) & cMaster.Address & Chr(39) _
-                                      & ",Address1=" & Chr(39) & cMaster.Address1 & Chr(39) _
-                                      & ",Address2=" & Chr(39) & cMaster.Address2 & Chr(39) _
-                                      & ",Mobile=" & Chr(39) & cMaster.Mobile & Chr(39) _
-                                      & ",Email=" & Chr(39) & cMaster.Email & Chr(39) _
-                                      & ",Status=" & Chr(39) & cMaster.Status & Chr(39) _
-                                      & ",TrimName=" & Chr(39) & cMaster.TrimName & Chr(39) _
-                                      & ",Telephone=" & Chr(39) & cMaster.Telephone & Chr(39) _
-                                      & ",Telephone1=" & Chr(39) & cMaster.Telephone1 & Chr(39) _
-                                      & ",Transport=" & Chr(39) & cMaster.Transport & Chr(39) _
-                                      & ",LockDate=" & Chr(39) & cMaster.LockDate & Chr(39) _
-                                      & ",Under=" & cMaster.Under _
-                                      & ",BranchCode=" & Chr(39) & cMaster.BranchCode & Chr(39) _
-                                      & ",mastertype=" & Chr(39) & cMaster.MasterType & Chr(39) _
-                                      & ",MonthlyTarget=" & cMaster.MonthlyTarget _
-                                      & ",FldDec1=" & cMaster.FldDec1 _
-                                      & ",FldDec2=" & cMaster.FldDec2 _
+                            mStrsql = "update Master set Name = @p1" _
+                                      & ",Altercode=@p2" _
+                                      & ",Address=@p3" _
+                                      & ",Address1=@p4" _
+                                      & ",Address2=@p5" _
+                                      & ",Mobile=@p6" _
+                                      & ",Email=@p7" _
+                                      & ",Status=@p8" _
+                                      & ",TrimName=@p9" _
+                                      & ",Telephone=@p10" _
+                                      & ",Telephone1=@p11" _
+                                      & ",Transport=@p12" _
+                                      & ",LockDate=@p13" _
+                                      & ",Under=@p14" _
+                                      & ",BranchCode=@p15" _
+                                      & ",mastertype=@p16" _
+                                      & ",MonthlyTarget=@p17" _
+                                      & ",FldDec1=@p18" _
+                                      & ",FldDec2=@p19" _
                                       & ",SyncTag=" & Chr(39) & Chr(39) _
-                                      & ",IGST=" & cMaster.IGST _
-                                      & ",CGST=" & cMaster.CGST _
-                                      & ",SGST=" & cMaster.SGST _
-                                      & " where code = " & cMaster.Code
+                                      & ",IGST=@p20" _
+                                      & ",CGST=@p21" _
+                                      & ",SGST=@p22" _
+                                      & " where code = @p0"
                         Else
                             mStrsql = "Insert into Master (Code,Name,Altercode,Slcd,Address,Address1,Address2,Mobile,Email,Status,TrimName,Telephone,Telephone1,Transport,LockDate,Under,BranchCode,mastertype,MonthlyTarget,FldDec1,FldDec2,IGST,CGST,SGST) " _
-                                & "values( " & cMaster.Code _
-                                & "," & Chr(39) & cMaster.Name & Chr(39) _
-                                & "," & Chr(39) & cMaster.Altercode & Chr(39) _
-                                & "," & Chr(39) & cMaster.Slcd & Chr(39) _
-                                & "," & Chr(39) & cMaster.Address & Chr(39) _
-                                & "," & Chr(39) & cMaster.Address1 & Chr(39) _
-                                & "," & Chr(39) & cMaster.Address2 & Chr(39) _
-                                & "," & Chr(39) & cMaster.Mobile & Chr(39) _
-                                & "," & Chr(39) & cMaster.Email & Chr(39) _
-                                & "," & Chr(39) & cMaster.Status & Chr(39) _
-                                & "," & Chr(39) & cMaster.TrimName & Chr(39) _
-                                & "," & Chr(39) & cMaster.Telephone & Chr(39) _
-                                & "," & Chr(39) & cMaster.Telephone1 & Chr(39) _
-                                & "," & Chr(39) & cMaster.Transport & Chr(39) _
-                                & "," & Chr(39) & cMaster.LockDate & Chr(39) _
-                                & "," & cMaster.Under _
-                                & "," & Chr(39) & cMaster.BranchCode & Chr(39) _
-                                & "," & Chr(39) & cMaster.MasterType & Chr(39) _
-                                & "," & cMaster.MonthlyTarget _
-                                & "," & cMaster.FldDec1 _
-                                & "," & cMaster.FldDec2 _
-                                & "," & cMaster.IGST _
-                                & "," & cMaster.CGST _
-                                & "," & cMaster.SGST _
+                                & "values( @p0" _
+                                & ",@p1" _
+                                & ",@p2" _
+                                & ",@p23" _
+                                & ",@p3" _
+                                & ",@p4" _
+                                & ",@p5" _
+                                & ",@p6" _
+                                & ",@p7" _
+                                & ",@p8" _
+                                & ",@p9" _
+                                & ",@p10" _
+                                & ",@p11" _
+                                & ",@p12" _
+                                & ",@p13" _
+                                & ",@p14" _
+                                & ",@p15" _
+                                & ",@p16" _
+                                & ",@p17" _
+                                & ",@p18" _
+                                & ",@p19" _
+                                & ",@p20" _
+                                & ",@p21" _
+                                & ",@p22" _
                                 & ")"
                         End If
                         drT.Close()
-                        gda.InsertUpdateDeleteRecord(mStrsql, vTrans)
+                        NewCommand(mStrsql, vTrans, lValues).ExecuteNonQuery()
                         vTrans.Commit()
 
                     Catch ex As Exception
