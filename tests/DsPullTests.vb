@@ -84,6 +84,23 @@ Public Class DsPullTests
         Assert.Equal("CO 10 3.5|IT 1 6", RateRows("DsPullRates"))
     End Sub
 
+    ' A rate or item the database refuses (a date out of range) sweeps no stored rate and keeps
+    ' the item sync date, so both are asked for again.
+    <Fact>
+    Public Sub FailedRateSweepsNothingAndFailedItemKeepsTheSyncDate()
+        NewDsDb("DsPullFail")
+        Exec("DsPullFail", "insert into partyrates (Slcd, Itemc, Acno, Rate1) values ('CO', 10, 0, 1), ('CO', 11, 0, 1)")
+        Dim badRate As JObject = JObject.FromObject(Rate("CO", "10", 3.5))
+        badRate("Datefrom") = "01-Jan-1700"
+        Dim badItem As JObject = HoItem(50, "Tab", 12.5, "N")
+        badItem("ScmTo") = "01-Jan-1700"
+        WriteStore(New With {.DS_getpartyrates = {badRate}, .DS_getitems = {badItem}})
+        SyncOnce()
+        Assert.Equal("CO 10 1|CO 11 1", RateRows("DsPullFail"))
+        Assert.Equal(0, Scalar("DsPullFail", "select count(*) from item"))
+        Assert.Null(SyncDate("DsPullFail", "LastSyncDtItem"))
+    End Sub
+
     <Fact>
     Public Sub PresentCompanyAndItemAreUpdatedAndFifoRateKeyedThroughMatchedCodes()
         NewDsDb("DsPullUpd")

@@ -41,6 +41,20 @@ Public Class ExchangeTests
         Assert.Empty(ReadStore()("uploadinternalIO"))
     End Sub
 
+    ' On a machine with day-first dates an order of 1 March is saved under 1 March, and the
+    ' recon of a received order of 4 March is marked sent.
+    <Fact>
+    Public Sub DayFirstMachineSavesTheReceivedOrderAndMarksItsRecon()
+        NewUnit("ExchangeD", "B1")
+        Exec("ExchangeD", "insert into acm (Code, Slcd, Altercode, BranchCode) values (9, 'CL', 'A', 'A1')")
+        Exec("ExchangeD", "insert into pordercount (OrdNo, Odt, Acno, Tag, CustOrdNo) values (42, '2026-03-04', 9, 'Y', '61')")
+        WriteStore(New With {.uploadinternalIO = {New With {.SenderUnit = "A1", .ReceiverUnit = "B1", .OrderNo = 11, .Odt = "2026-03-01", .Barcode = "BC7", .OrdQty = 3, .Rate = 2, .Mrp = 4}}})
+        WriteSettings("ExchangeD", Branch)
+        SyncOnce("en_GB.UTF-8")
+        Assert.Equal("11 9 7 3 2026-03-01", Joined("ExchangeD", "select PorderNo, Acno, Itemc, Qty, date_format(Odt, '%Y-%m-%d') from porder", ";", " "))
+        Assert.Equal("Y", Scalar("ExchangeD", "select StndRecon from pordercount where OrdNo = 42"))
+    End Sub
+
     <Fact>
     Public Sub ReconAndPendingItemsReachHoAndAreMarkedSent()
         NewUnit("ExchangeR", "A1")

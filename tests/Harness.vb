@@ -95,12 +95,14 @@ Public Module Harness
         Implements IDisposable
         Public ReadOnly Process As Process
 
-        Public Sub New()
+        ''' <summary>locale, e.g. en_GB.UTF-8, sets the machine's regional settings (day-first dates).</summary>
+        Public Sub New(Optional ByVal locale As String = Nothing)
             Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDir, "BranchSyncFromHO.Tests.exe") & """")
             info.UseShellExecute = False
             info.RedirectStandardInput = True
             info.RedirectStandardOutput = True
             info.EnvironmentVariables("MONO_IOMAP") = "all"
+            If locale IsNot Nothing Then info.EnvironmentVariables("LC_ALL") = locale
             Process = Process.Start(info)
         End Sub
 
@@ -121,8 +123,8 @@ Public Module Harness
     End Class
 
     ''' <summary>Starts the program, runs one sync and ends it; returns the state line.</summary>
-    Public Function SyncOnce() As String
-        Using p As New Program
+    Public Function SyncOnce(Optional ByVal locale As String = Nothing) As String
+        Using p As New Program(locale)
             Return p.Synchronise()
         End Using
     End Function

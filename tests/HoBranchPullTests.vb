@@ -40,6 +40,7 @@ Public Class HoBranchPullTests
         Const db As String = "HoBranchPullJob"
         NewDb(db)
         Exec(db, "insert into acm (Code, Altercode, Slcd, BranchCode, UPC, Sman, Name) values (5, 'A1', 'SL', '', '', 0, 'Old')")
+        Exec(db, "insert into acm (Code, Altercode, Slcd, BranchCode, Panel) values (3, 'T1', 'CL', '', '@')")
         Exec(db, "insert into billost (Acno, Sman, OsAmtSync) values (5, 0, 0)")
         Exec(db, "insert into fifo (Itemc, Batch, Bqty, SYNCBqty, Scm1) values (1, 'B1', 5, 3, 0)")
         Store("{branchgetcompanygrp: [{Code: 1, Name: 'G1'}, {Code: 2, Name: 'G2'}]," &
@@ -48,7 +49,7 @@ Public Class HoBranchPullTests
               "branchgetmaster: [{Code: 701, Name: 'Sman', Altercode: 'S1', Slcd: 'SM'}, {Code: 702, Name: 'Area', Altercode: 'R1', Slcd: 'AR'}]," &
               "branchgetitems: [{Code: 1, Name: 'I1', Compcode: 1}, {Code: 2, Name: 'I2', Compcode: 2}]," &
               "branchgetgroupmst: [{Code: 1, Name: 'GM1'}, {Code: 2, Name: 'GM2', Under: 1}]," &
-              "branchgetacm: [{Code: 801, Altercode: 'A1', Slcd: 'SL', Name: 'New', SmCode: 'S1'}, {Code: 802, Altercode: 'A2', Slcd: 'SL', Name: 'A2'}]," &
+              "branchgetacm: [{Code: 801, Altercode: 'A1', Slcd: 'SL', Name: 'New', SmCode: 'S1', TrfAc: 'T1'}, {Code: 802, Altercode: 'A2', Slcd: 'SL', Name: 'A2'}]," &
               "branchgetacmextra: [{Code: 802, Slcd: 'SL', GSTType: 'R'}]," &
               "branchgetcomplist: [{Altercode: 'A1', CompCode: 1, Rating: 'A'}]," &
               "branchgetfifo: [{Itemc: 1, Batch: 'B1', Scm1: 2}]}")
@@ -60,9 +61,10 @@ Public Class HoBranchPullTests
         Assert.Equal("1,I1;2,I2", Joined(db, "select Code, Name from item order by Code", ";", ","))
         Assert.Equal("1;2", Joined(db, "select Itemc from itemextra order by Itemc", ";", ","))
         Assert.Equal("1,GM1,0;2,GM2,1", Joined(db, "select Code, Name, Under from groupmst order by Code", ";", ","))
-        ' A1 updated in place, its salesman now master S1 (code 1), so its Billost rows follow;
-        ' A2 new with the next local code and its acmextra row, whose GSTtype GetAcmExtra writes.
-        Assert.Equal("5,A1,New,1,801;6,A2,A2,0,802", Joined(db, "select Code, Altercode, Name, Sman, HOcode from acm order by Code", ";", ","))
+        ' A1 updated in place, its salesman now master S1 (code 1), so its Billost rows follow,
+        ' and its transfer account the CL account T1; A2 new with the next local code and its
+        ' acmextra row, whose GSTtype GetAcmExtra writes.
+        Assert.Equal("5,A1,New,1,801,3;6,A2,A2,0,802,", Joined(db, "select Code, Altercode, Name, Sman, HOcode, TrfAc from acm where Slcd = 'SL' order by Code", ";", ","))
         Assert.Equal("1,-1", Joined(db, "select Sman, OsAmtSync from billost", ";", ","))
         Assert.Equal("6,SL,802,R", Joined(db, "select Code, Slcd, HoCode, GSTtype from acmextra", ";", ","))
         Assert.Equal("5,1,A", Joined(db, "select Acno, Compcode, Rating from complist", ";", ","))
@@ -87,17 +89,39 @@ Public Class HoBranchPullTests
         Assert.Equal("1,First;2,Second", Joined(db, "select Code, Name from companygroup order by Code", ";", ","))
     End Sub
 
+    ' A failed record keeps the stored sync date, so the next run asks for it again.
     <Fact>
-    Public Sub FailingRecordRollsBackAloneAndIsLogged()
+    Public Sub FailingRecordRollsBackAloneIsLoggedAndKeepsTheSyncDate()
         Const db As String = "HoBranchPullFail"
         NewDb(db)
-        ' A1's DLExpiry is out of SQL Server's date range, so its insert fails.
-        Store("{branchgetacm: [{Code: 801, Altercode: 'A1', Slcd: 'SL', DLExpiry: '1700-01-01'}, {Code: 802, Altercode: 'A2', Slcd: 'SL'}]}")
+        ' Each part's first record holds a date out of SQL Server's range, so its write fails.
+        Store("{branchgetacm: [{Code: 801, Altercode: 'A1', Slcd: 'SL', DLExpiry: '1700-01-01'}, {Code: 802, Altercode: 'A2', Slcd: 'SL'}]," &
+              "branchgetcompany: [{Code: 1, Name: 'C1', RateDiffCNdt: '1700-01-01'}, {Code: 2, Name: 'C2'}]," &
+              "branchgetmaster: [{Code: 701, Altercode: 'M1', Slcd: 'SM', LockDate: '1700-01-01'}, {Code: 702, Altercode: 'M2', Slcd: 'SM'}]," &
+              "branchgetitems: [{Code: 1, Name: 'I1', Vdt: '1700-01-01'}, {Code: 2, Name: 'I2'}]}")
         SyncOnce()
         Assert.Equal("1,A2", Joined(db, "select Code, Altercode from acm", ";", ","))
         Assert.Equal("1,802", Joined(db, "select Code, HoCode from acmextra", ";", ","))
         Assert.Contains("overflow", ErrLog("Errlog_Acm_200.txt"))
-        Assert.Equal(Date.Today, SyncDate(db, "LastSyncDtAcm").Value)
+        Assert.Equal("2", Joined(db, "select Code from company"))
+        Assert.Equal("M2", Joined(db, "select Altercode from master"))
+        Assert.Equal("2", Joined(db, "select Code from item"))
+        For Each part As String In {"DtAcm", "DtCompany", "DtMaster", "DtItem"}
+            Assert.Null(SyncDate(db, "LastSync" & part))
+        Next
+    End Sub
+
+    ' A machine with day-first dates still asks from the stored date: 5 March, not 3 May.
+    <Fact>
+    Public Sub DayFirstMachineAsksFromTheStoredDate()
+        Const db As String = "HoBranchPullDayFirst"
+        NewDb(db)
+        Exec(db, "insert into modulename (mCaption, Dt1) values ('LastSyncDtItem', '2026-03-05'), ('LastSyncDtAcm', '2026-03-05')")
+        Store("{branchgetitems: [{Code: 1, Name: 'I1', Updated_at: '2026-04-01'}]," &
+              "branchgetacm: [{Code: 801, Altercode: 'A1', Slcd: 'SL', Updated_at: '2026-04-01'}]}")
+        SyncOnce("en_GB.UTF-8")
+        Assert.Equal("I1", Joined(db, "select Name from item"))
+        Assert.Equal("A1", Joined(db, "select Altercode from acm"))
     End Sub
 
     <Fact>
