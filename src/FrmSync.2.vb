@@ -40,9 +40,6 @@ Partial Public Class FrmSync
                 End Try
             End Using
         Catch ex As WebException
-            ' With no answer at all (a timeout, say) there is no status to keep: the error goes
-            ' to the caller as it is.
-            If ex.Response Is Nothing Then Throw
             mStatusCode = CType(ex.Response, HttpWebResponse).StatusCode
             ' On an HTTP error the error body is still read into mStrResponse, so callers can
             ' write the service's own message to the log.
@@ -56,8 +53,7 @@ Partial Public Class FrmSync
                 reader.Close()
             End Try
         Catch ex As Exception
-            ' Any other failure goes to the caller too, rather than the previous call's answer.
-            Throw
+
         End Try
         Return mStrResponse
     End Function
