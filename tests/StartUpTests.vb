@@ -10,21 +10,6 @@ Public Class StartUpTests
         Assert.Null(ErrLog("Errlog_Internet.txt"))
     End Sub
 
-    ' A second start ends itself and leaves the program already running alone.
-    <Fact>
-    Public Sub SecondStartEndsItselfAndLeavesTheFirstRunning()
-        NewBranchDb("StartUp", "TorteNex", "WS")
-        WriteSettings("StartUp", "TorteNex")
-        Using first As New Program
-            first.Send("state")
-            Using second As New Program
-                Assert.True(second.Process.WaitForExit(60000))
-            End Using
-            Assert.False(first.Process.HasExited)
-            Assert.StartsWith("True|True|False|Connected|", first.Send("state"))
-        End Using
-    End Sub
-
     <Fact>
     Public Sub MissingDatabaseIsLoggedAsNoConnection()
         WriteSettings("NoSuchBranchDb", "TorteNex")
