@@ -91,8 +91,8 @@ Partial Public Class FrmSync
                     End Try
                     indx += 1
                 Next
-                ' This removes CO rates the service no longer sends. The reset that follows puts
-                ' Acno back to 0 for the next run.
+                ' This removes CO rates the service no longer sends, unless a rate failed. The reset
+                ' that follows puts Acno back to 0 for the next run.
                 If Not lFailed Then
                     gda.InsertUpdateDeleteRecord("delete from partyrates where Acno = 0 and Slcd = 'CO'")
                 End If
