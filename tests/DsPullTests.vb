@@ -89,14 +89,17 @@ Public Class DsPullTests
     <Fact>
     Public Sub FailedRateSweepsNothingAndFailedItemKeepsTheSyncDate()
         NewDsDb("DsPullFail")
-        Exec("DsPullFail", "insert into partyrates (Slcd, Itemc, Acno, Rate1) values ('CO', 10, 0, 1), ('CO', 11, 0, 1)")
-        Dim badRate As JObject = JObject.FromObject(Rate("CO", "10", 3.5))
-        badRate("Datefrom") = "01-Jan-1700"
+        Exec("DsPullFail", "insert into partyrates (Slcd, Itemc, Acno, Rate1) values ('CO', 10, 0, 1), ('CO', 11, 0, 1), ('IT', 0, 0, 1), ('IT', 2, 0, 1)")
+        Dim badRates As New List(Of JObject)
+        For Each r In {Rate("CO", "10", 3.5), Rate("IT", "50", 4.5)}
+            badRates.Add(JObject.FromObject(r))
+            badRates.Last()("Datefrom") = "01-Jan-1700"
+        Next
         Dim badItem As JObject = HoItem(50, "Tab", 12.5, "N")
         badItem("ScmTo") = "01-Jan-1700"
-        WriteStore(New With {.DS_getpartyrates = {badRate}, .DS_getitems = {badItem}})
+        WriteStore(New With {.DS_getpartyrates = badRates, .DS_getitems = {badItem}})
         SyncOnce()
-        Assert.Equal("CO 10 1|CO 11 1", RateRows("DsPullFail"))
+        Assert.Equal("CO 10 1|CO 11 1|IT 0 1|IT 2 1", RateRows("DsPullFail"))
         Assert.Equal(0, Scalar("DsPullFail", "select count(*) from item"))
         Assert.Null(SyncDate("DsPullFail", "LastSyncDtItem"))
     End Sub
