@@ -108,12 +108,12 @@ Partial Public Class FrmSync
                             dr.Close()
                             NewCommand(mStrsql, stTran, lValues).ExecuteNonQuery()
 
-                            NewCommand("update item set srate=@p36 where MatchedCodes=@p0", stTran, lValues).ExecuteNonQuery()
-                            NewCommand("update item set prate=@p35 where MatchedCodes=@p0", stTran, lValues).ExecuteNonQuery()
-                            NewCommand("update item set mrp=@p37 where MatchedCodes=@p0", stTran, lValues).ExecuteNonQuery()
+                            NewCommand("update item set srate=@p0 where MatchedCodes=@p1", stTran, dRow("Srate"), dRow("Code")).ExecuteNonQuery()
+                            NewCommand("update item set prate=@p0 where MatchedCodes=@p1", stTran, dRow("Prate"), dRow("Code")).ExecuteNonQuery()
+                            NewCommand("update item set mrp=@p0 where MatchedCodes=@p1", stTran, dRow("Mrp"), dRow("Code")).ExecuteNonQuery()
 
                             If dRow.Item("PresReq").ToString = "Y" Then
-                                NewCommand("update fifo set srate=@p36 where itemc in (select code from item where MatchedCodes=@p0) and bqty <> 0", stTran, lValues).ExecuteNonQuery()
+                                NewCommand("update fifo set srate=@p0 where itemc in (select code from item where MatchedCodes=@p1) and bqty <> 0", stTran, dRow("Srate"), dRow("Code")).ExecuteNonQuery()
                             End If
                         Else
 

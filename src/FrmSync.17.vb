@@ -64,10 +64,10 @@ Partial Public Class FrmSync
                         If db.State = ConnectionState.Closed Then Connect()
                         t = db.BeginTransaction
                         If itm.Groupcode <> "" Then
-                            mGrpCode = Val(NewCommand("select code from GroupMst with(nolock) where AlterCode=@p0", t, itm.Groupcode).ExecuteScalar() & "")
+                            mGrpCode = GetAcmLookup("select code from GroupMst with(nolock) where AlterCode=@p0", t, itm.Groupcode)
                         End If
 
-                        ' @p0 on are the fields below, in the order they first appear in the update.
+                        ' @p0 on: the fields below, in the order they first appear in the update.
                         Dim lValues() As Object = {itm.Name, itm.Type, itm.Stax, itm.Status, itm.SysRec, itm.CreditCard, itm.TrimName, itm.Address, itm.Address1,
                             itm.Address2, itm.Telephone, itm.Telephone1, itm.Mobile, itm.EMail, itm.Creditsale, itm.DLNO, itm.LSTNO, itm.CSTNO,
                             itm.TIN, itm.StateCode, itm.Mday, itm.Bday, itm.Aday, itm.Sbtype, itm.Wr, itm.BANK, itm.Branch, itm.Closed,

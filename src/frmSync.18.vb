@@ -160,9 +160,7 @@ Partial Public Class FrmSync
                         ' when CCAltercode is empty or unknown, as GetAcmExtra does.
                         mCustcat = 0
                         If Convert.ToString(obj.CCAltercode) <> "" Then
-                            Dim mCcCmd As New SqlCommand("select code from master with (nolock) where altercode=@CCAltercode and slcd = 'CC'", db, mLocTrans)
-                            mCcCmd.Parameters.AddWithValue("@CCAltercode", obj.CCAltercode)
-                            mCustcat = Val(mCcCmd.ExecuteScalar() & "")
+                            mCustcat = GetAcmLookup("select code from master with (nolock) where altercode=@p0 and slcd = 'CC'", mLocTrans, obj.CCAltercode)
                         End If
                         ' Settings are applied only when a local Acm row matches both HoCode and
                         ' slcd. The AcmExtra row updated is the one whose code equals that Acm
