@@ -16,7 +16,7 @@ Partial Public Class FrmSync
         Dim mProgress As Integer = 0
         Application.DoEvents()
         TimerAPI.Interval = mInterval
-        Dim lngAcno As Long, lngSmid As Integer, lngRoot As Integer
+        Dim lngAcno As Long, lngSmid As Integer, lngOldSmid As Integer
         Dim lngCode As Integer
         Dim mLastFromDt As Date
         Dim lngAreaID As Integer
@@ -211,7 +211,7 @@ Partial Public Class FrmSync
                         ' never carries over.
                         lngSmid = 0
                         lngAreaID = 0
-                        lngRoot = 0
+                        lngOldSmid = 0
                         lngRouteID = 0
 
                         ' An empty code skips the lookup and leaves the link at 0. A code with no
@@ -285,13 +285,13 @@ Partial Public Class FrmSync
                             ' The connection allows one open reader at a time, so code and the old
                             ' sman must be read and the reader closed before the update runs.
                             lngCode = rsTmp("code")
-                            lngRoot = rsTmp("sman")
+                            lngOldSmid = rsTmp("sman")
                             rsTmp.Close()
                             cmdAcm.ExecuteNonQuery()
                             ' When the salesman link changes, the account's Billost rows take the
                             ' new salesman and are flagged with OsAmtSync=-1 in the same
                             ' transaction.
-                            If lngRoot <> lngSmid Then
+                            If lngOldSmid <> lngSmid Then
                                 gda.InsertUpdateDeleteRecord("update Billost set sman = " & lngSmid & ",OsAmtSync=-1 where acno = " & lngCode, objTrans)
                             End If
                         Else

@@ -74,9 +74,9 @@ Partial Public Class FrmSync
                         ' and logged, and the loop goes on to the next one.
                         mTrns = db.BeginTransaction
                         ''Chk CCC Code
-                        Dim CCCUniq As Integer = 0
+                        Dim mCustCat As Integer = 0
                         If mcAcmExtra.CCAltercode <> "" Then
-                            CCCUniq = gda.GetRecordsCount("select code from master where altercode='" & Replace(mcAcmExtra.CCAltercode, "'", "''") & "' and slcd = 'CC'", mTrns)
+                            mCustCat = gda.GetRecordsCount("select code from master where altercode='" & Replace(mcAcmExtra.CCAltercode, "'", "''") & "' and slcd = 'CC'", mTrns)
                         End If
 
                         ' The Acm row is matched on HoCode and slcd. Only the first matching row
@@ -89,7 +89,7 @@ Partial Public Class FrmSync
 
                             ' CustCat takes the local code of the CC master matching CCAltercode, or 0
                             ' when CCAltercode is empty, not the received head-office CustCat.
-                            mStrsql = "update AcmExtra set Cnsettlement = " & mcAcmExtra.Cnsettlement & ",NarcoLicence='" & Replace(mcAcmExtra.NarcoLicence, "'", "''") & "',ShortExpMonth=" & mcAcmExtra.ShortExpMonth & ",CustCat=" & CCCUniq & ",MICRCode='" & Replace(mcAcmExtra.MICRCode, "'", "''") & "',BankChg=" & mcAcmExtra.BankChg.ToString(Globalization.CultureInfo.InvariantCulture) & ", PIN = " & mcAcmExtra.PIN & ", ReOrderDays = " & mcAcmExtra.ReOrderDays & ",GSTtype='" & Replace(mcAcmExtra.GSTType, "'", "''") & "'" & " where code = " & mdrSync("code")
+                            mStrsql = "update AcmExtra set Cnsettlement = " & mcAcmExtra.Cnsettlement & ",NarcoLicence='" & Replace(mcAcmExtra.NarcoLicence, "'", "''") & "',ShortExpMonth=" & mcAcmExtra.ShortExpMonth & ",CustCat=" & mCustCat & ",MICRCode='" & Replace(mcAcmExtra.MICRCode, "'", "''") & "',BankChg=" & mcAcmExtra.BankChg.ToString(Globalization.CultureInfo.InvariantCulture) & ", PIN = " & mcAcmExtra.PIN & ", ReOrderDays = " & mcAcmExtra.ReOrderDays & ",GSTtype='" & Replace(mcAcmExtra.GSTType, "'", "''") & "'" & " where code = " & mdrSync("code")
 
                         End If
                         ' The reader must be closed before the update runs on the same connection

@@ -12,7 +12,7 @@ Imports System.Security
 Partial Public Class FrmSync
     Inherits System.Windows.Forms.Form
 
-    Private Sub LostOfItems()
+    Private Sub ListOfItems()
         Dim lTries As Integer
         Dim dt As New DataTable
         Dim oMid, oCnt, oStart, oRow, oRecid As Integer

@@ -39,7 +39,7 @@ Partial Public Class FrmSync
 
         Try
 
-            Dim trnetime As SqlTransaction
+            Dim trns As SqlTransaction
             Dim mdrd As SqlDataReader
 
             Dim lDate As Date
@@ -88,10 +88,10 @@ Partial Public Class FrmSync
                         ' the others.
                         If db.State = ConnectionState.Closed Then Connect()
 
-                        trnetime = db.BeginTransaction
+                        trns = db.BeginTransaction
                         ' This check runs on the same transaction. A matching code means update,
                         ' no match means insert.
-                        mdrd = gda.GetRecords("select * from company with (nolock) where code=" & rowvar.Code, trnetime)
+                        mdrd = gda.GetRecords("select * from company with (nolock) where code=" & rowvar.Code, trns)
                         If mdrd.HasRows Then
                             ' An update clears SyncTag, while an insert takes SyncTag from the
                             ' incoming record.
@@ -115,14 +115,14 @@ Partial Public Class FrmSync
                         ' because only one open reader is allowed per connection.
                         mdrd.Close()
 
-                        gda.InsertUpdateDeleteRecord(mStrsql, trnetime, 0)
-                        trnetime.Commit()
+                        gda.InsertUpdateDeleteRecord(mStrsql, trns, 0)
+                        trns.Commit()
                     Catch ex As Exception
                         ' A failed record is rolled back and logged, and the loop moves on to the
                         ' next one.
                         lFailed = True
-                        If IsDBNull(trnetime) = False Then
-                            If trnetime IsNot Nothing AndAlso trnetime.Connection IsNot Nothing Then trnetime.Rollback()
+                        If IsDBNull(trns) = False Then
+                            If trns IsNot Nothing AndAlso trns.Connection IsNot Nothing Then trns.Rollback()
                             CreateTextFile("Errlog_RETCompany_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
@@ -168,7 +168,7 @@ Partial Public Class FrmSync
 
         Try
 
-            Dim trnetime As SqlTransaction
+            Dim trns As SqlTransaction
             Dim mdrd As SqlDataReader
 
             Dim lDate As Date
@@ -210,8 +210,8 @@ Partial Public Class FrmSync
                     Try
                         If db.State = ConnectionState.Closed Then Connect()
 
-                        trnetime = db.BeginTransaction
-                        mdrd = gda.GetRecords("select * from salt with (nolock) where code=" & rowvar.Code, trnetime)
+                        trns = db.BeginTransaction
+                        mdrd = gda.GetRecords("select * from salt with (nolock) where code=" & rowvar.Code, trns)
                         If mdrd.HasRows Then
                             ' An update clears SyncTag. The insert below does not set SyncTag at
                             ' all.
@@ -224,12 +224,12 @@ Partial Public Class FrmSync
                         ' The reader is closed before the write on the same connection.
                         mdrd.Close()
 
-                        gda.InsertUpdateDeleteRecord(mStrsql, trnetime, 0)
-                        trnetime.Commit()
+                        gda.InsertUpdateDeleteRecord(mStrsql, trns, 0)
+                        trns.Commit()
                     Catch ex As Exception
                         lFailed = True
-                        If IsDBNull(trnetime) = False Then
-                            If trnetime IsNot Nothing AndAlso trnetime.Connection IsNot Nothing Then trnetime.Rollback()
+                        If IsDBNull(trns) = False Then
+                            If trns IsNot Nothing AndAlso trns.Connection IsNot Nothing Then trns.Rollback()
                             CreateTextFile("Errlog_RETSalt_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try

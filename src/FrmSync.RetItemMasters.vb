@@ -10,7 +10,7 @@ Partial Public Class FrmSync
         Dim lFailed As Boolean
         Dim vTrans As SqlTransaction
         Dim dtJSon As New DataTable
-        Dim vcenter As Integer = 1
+        Dim vcnt As Integer = 1
         Dim drT As SqlDataReader
         Dim mCode As String = ""
         Dim mSChain As Boolean = False
@@ -73,7 +73,7 @@ Partial Public Class FrmSync
                 drT.Close()
 
                 For Each citems In cItem
-                    BackgroundWorker1.ReportProgress(100.0 / cItem.Count * vcenter)
+                    BackgroundWorker1.ReportProgress(100.0 / cItem.Count * vcnt)
                     Try
                         If db.State = ConnectionState.Closed Then Connect()
 
@@ -269,7 +269,7 @@ Partial Public Class FrmSync
                             CreateTextFile("Errlog_RETItem_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
-                    vcenter += 1
+                    vcnt += 1
                 Next
 
                 If Not lFailed Then
@@ -288,7 +288,7 @@ Partial Public Class FrmSync
         Dim lFailed As Boolean
         Dim vTrans As SqlTransaction
         Dim dtJSon As New DataTable
-        Dim vcenter As Integer = 1
+        Dim vcnt As Integer = 1
         Dim drT As SqlDataReader
         Dim pDt As Date
         Dim mCode As String = ""
@@ -337,15 +337,15 @@ Partial Public Class FrmSync
 
             If Not mStrResponse Is Nothing And mjArr.Count > 0 And mStatusCode >= 200 And mStatusCode < 300 Then
 
-                Dim cMaterList As IList(Of DataMember.Master) = mjArr.ToObject(Of IList(Of DataMember.Master))
+                Dim cMasterList As IList(Of DataMember.Master) = mjArr.ToObject(Of IList(Of DataMember.Master))
 
                 BackgroundWorker1.ReportProgress(mjArr.Count)
 
                 mjobj = Nothing
                 mjArr = Nothing
 
-                For Each cMaster In cMaterList
-                    BackgroundWorker1.ReportProgress(100.0 / cMaterList.Count * vcenter)
+                For Each cMaster In cMasterList
+                    BackgroundWorker1.ReportProgress(100.0 / cMasterList.Count * vcnt)
                     Try
                         If db.State = ConnectionState.Closed Then Connect()
 
@@ -422,7 +422,7 @@ Partial Public Class FrmSync
                             CreateTextFile("Errlog_RETMaster_" & mStatusCode.ToString & ".txt", ex.Message)
                         End If
                     End Try
-                    vcenter += 1
+                    vcnt += 1
                 Next
 
                 If Not lFailed Then

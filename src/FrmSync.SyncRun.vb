@@ -69,9 +69,9 @@ Partial Public Class FrmSync
     Private Sub BackgroundWorker1_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
         Dim cntr As Integer
         Dim dr1 As SqlDataReader
-        Dim lSyncName, pType, lOutBransync, lReconToSkip, lESMSyncSettings As String
+        Dim lSyncName, pType, lOutBransync, lWebSync, lESMSyncSettings As String
         lESMSyncSettings = ""
-        lReconToSkip = ""
+        lWebSync = ""
         pType = ""
         lOutBransync = ""
         lSyncName = ""
@@ -100,7 +100,7 @@ Partial Public Class FrmSync
                     ' Each database's pass starts from its own values, so none carries into
                     ' the next when that database lacks the row.
                     lESMSyncSettings = ""
-                    lReconToSkip = ""
+                    lWebSync = ""
                     pType = ""
                     lOutBransync = ""
                     lSyncName = ""
@@ -110,9 +110,9 @@ Partial Public Class FrmSync
                     dr1 = gda.GetRecords("select * from TPSettings where TPName = 'WEBSYNC'")
                     If dr1.HasRows Then
                         dr1.Read()
-                        ' lReconToSkip is later searched for the tokens "#BGL" and "#BSL" to
+                        ' lWebSync is later searched for the tokens "#BGL" and "#BSL" to
                         ' decide the optional WS pulls.
-                        lReconToSkip = dr1.Item("WebSync")
+                        lWebSync = dr1.Item("WebSync")
                     End If
                     dr1.Close()
                     dr1 = gda.GetRecords("select * from ModuleName where mcaption = 'CENTRALSALEUNIT'")
@@ -225,13 +225,13 @@ SkipESMSync:
                                     WS_GetCompany()
                                     WS_GetHSN()
                                     WS_GetIC()
-                                    WS_GetTemperature()
+                                    WS_GetTransporter()
                                     WS_GetSalt()
                                     RET_GetItem()
-                                    If lReconToSkip.Contains("#BGL") Then
+                                    If lWebSync.Contains("#BGL") Then
                                         WS_GetBalanceSheetGrp()
                                     End If
-                                    If lReconToSkip.Contains("#BSL") Then
+                                    If lWebSync.Contains("#BSL") Then
                                         WS_GetSL_GL()
                                         WS_GetAcmExtra()
                                     End If
@@ -251,7 +251,7 @@ SkipESMSync:
                                 Recon_Receive()
                                 Recon_SendIO()
                                 Recon_ReceiveIO()
-                                LostOfItems()
+                                ListOfItems()
                             End If
                         End If
                     Else

@@ -62,18 +62,18 @@ Partial Public Class FrmSync
         mjobj = Nothing
         mjArr = Nothing
         'Company Insert 
-        For Each pvd In myList
+        For Each lCompany In myList
           BackgroundWorker1.ReportProgress((100 / myList.Count) * (ctr))
           Try
             If db.State = ConnectionState.Closed Then Connect()
             tnx = db.BeginTransaction
             ' @p0 is the Altercode, @p1 on the fields in this order.
-            Dim lValues() As Object = {pvd.Altercode, pvd.Name, pvd.Shortname, pvd.Address, pvd.Address1, pvd.Address2, pvd.Telephone, pvd.Telephone1,
-                pvd.Ptax, pvd.Psc, pvd.ContactPerson1, pvd.ContactPerson2, pvd.Contact1Mobile, pvd.Contact2Mobile, pvd.Email, pvd.Status, pvd.Expiry,
-                pvd.Dori, pvd.Generic, pvd.SCDis, pvd.Ssc, pvd.Stax, pvd.Addsc, pvd.TrimName, pvd.InvPrintOrder, pvd.FDisP, pvd.VAT, pvd.Inclusive,
-                pvd.SaleDisOnTR, pvd.SeriesLock, pvd.BrExpLock, pvd.MTag, pvd.MinGP, pvd.RateDiffCNdt, pvd.PwdProtect, pvd.LockAIOCD, pvd.LockIMS,
-                pvd.Dis, pvd.DisFM, pvd.CompGroup, pvd.LockBilling, pvd.Gdn, pvd.Website, pvd.MailSchedule, pvd.DivWiseMail, pvd.SyncIdMod,
-                pvd.BoxConv, pvd.MaxDueLimit, pvd.SyncNo, pvd.MinPurMargin, pvd.Flag, pvd.SyncTag}
+            Dim lValues() As Object = {lCompany.Altercode, lCompany.Name, lCompany.Shortname, lCompany.Address, lCompany.Address1, lCompany.Address2, lCompany.Telephone, lCompany.Telephone1,
+                lCompany.Ptax, lCompany.Psc, lCompany.ContactPerson1, lCompany.ContactPerson2, lCompany.Contact1Mobile, lCompany.Contact2Mobile, lCompany.Email, lCompany.Status, lCompany.Expiry,
+                lCompany.Dori, lCompany.Generic, lCompany.SCDis, lCompany.Ssc, lCompany.Stax, lCompany.Addsc, lCompany.TrimName, lCompany.InvPrintOrder, lCompany.FDisP, lCompany.VAT, lCompany.Inclusive,
+                lCompany.SaleDisOnTR, lCompany.SeriesLock, lCompany.BrExpLock, lCompany.MTag, lCompany.MinGP, lCompany.RateDiffCNdt, lCompany.PwdProtect, lCompany.LockAIOCD, lCompany.LockIMS,
+                lCompany.Dis, lCompany.DisFM, lCompany.CompGroup, lCompany.LockBilling, lCompany.Gdn, lCompany.Website, lCompany.MailSchedule, lCompany.DivWiseMail, lCompany.SyncIdMod,
+                lCompany.BoxConv, lCompany.MaxDueLimit, lCompany.SyncNo, lCompany.MinPurMargin, lCompany.Flag, lCompany.SyncTag}
             dr = NewCommand("select * from company with (nolock) where Altercode=@p0", tnx, lValues).ExecuteReader()
             If dr.HasRows Then
               'update
@@ -184,14 +184,14 @@ Partial Public Class FrmSync
         mjobj = Nothing
         mjArr = Nothing
 
-        For Each pvd In myList
+        For Each lSalt In myList
           BackgroundWorker1.ReportProgress((100 / myList.Count) * (ctr))
           Try
             If db.State = ConnectionState.Closed Then Connect()
             tnx = db.BeginTransaction
 
             ' @p0 is the Code, @p1 on the fields in this order.
-            Dim lValues() As Object = {pvd.Code, pvd.Name, pvd.Altercode, pvd.TrimName, pvd.PresReq, pvd.Status, pvd.SaltType, pvd.Flag}
+            Dim lValues() As Object = {lSalt.Code, lSalt.Name, lSalt.Altercode, lSalt.TrimName, lSalt.PresReq, lSalt.Status, lSalt.SaltType, lSalt.Flag}
             dr = NewCommand("select * from salt with (nolock) where code=@p0", tnx, lValues).ExecuteReader()
             If dr.HasRows Then
               'update

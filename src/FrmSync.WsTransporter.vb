@@ -14,7 +14,7 @@ Partial Public Class FrmSync
     ''' updates each one locally. The new sync date is stored only if the response holds at least
     ''' one record and none fails.
     ''' </summary>
-    Private Sub WS_GetTemperature()
+    Private Sub WS_GetTransporter()
         Dim lFailed As Boolean
         Dim tran As SqlTransaction
         Dim mMasterType As String
