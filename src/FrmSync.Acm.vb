@@ -13,7 +13,6 @@ Partial Public Class FrmSync
         Dim mAcm As DataMember.Acm
         Dim objTrans As SqlTransaction
         Dim rsTmp As SqlDataReader
-        Dim mProgress As Integer = 0
         Application.DoEvents()
         TimerAPI.Interval = mInterval
         Dim lngAcno As Long, lngSmid As Integer, lngOldSmid As Integer

@@ -11,7 +11,6 @@ Partial Public Class FrmSync
 
     Private Sub GetAcmExtra()
         Dim mTrns As SqlTransaction
-        Dim mResult As Integer = 0
         Dim mdrSync As SqlDataReader
         Dim mcAcmExtra As DataMember.AcmExtra
 

@@ -153,8 +153,7 @@ Partial Public Class FrmSync
                 mdt = JsonConvert.DeserializeObject(Of DataTable)(mjArr.ToString())
                 For Each row As DataRow In mdt.Rows
                     ' With 3 records, the Double result rounds to 33, 67 and 100.
-                    Dim intPerc As Integer = ((100 / mjArr.Count) * liCnt)
-                    BackgroundWorker1.ReportProgress(intPerc)
+                    BackgroundWorker1.ReportProgress((100 / mjArr.Count) * liCnt)
 
                     Try
                         If db.State = ConnectionState.Closed Then Connect()

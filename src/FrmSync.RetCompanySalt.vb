@@ -23,7 +23,6 @@ Partial Public Class FrmSync
         Dim lFailed As Boolean
 
         Dim lngcntr As Integer = 1
-        Dim strcode As String = ""
         Application.DoEvents()
         TimerAPI.Interval = mInterval
 
@@ -156,7 +155,6 @@ Partial Public Class FrmSync
         Dim lFailed As Boolean
 
         Dim lngcntr As Integer = 1
-        Dim strcode As String = ""
         Application.DoEvents()
         TimerAPI.Interval = mInterval
 

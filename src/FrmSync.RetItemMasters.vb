@@ -14,18 +14,17 @@ Partial Public Class FrmSync
         Dim drT As SqlDataReader
         Dim mCode As String = ""
         Dim mSChain As Boolean = False
-        Dim mUrl As String
+        Dim mStrBody As String
         Dim pDt As Date
 
-        Dim citems As DataMember.Items
+        Dim cItem As DataMember.Items
 
         Application.DoEvents()
 
         TimerAPI.Interval = mInterval
 
         Try
-            Dim check As Boolean = CheckForInternetConnection()
-            If check = False Then
+            If CheckForInternetConnection() = False Then
                 Exit Sub
             End If
 
@@ -43,11 +42,10 @@ Partial Public Class FrmSync
             End If
             drT.Close()
 
-            mUrl = "{" & Chr(34) & "lSuppName" & Chr(34) & ":" & Chr(34) & gBranchName & Chr(34) & "," & Chr(34) & "lDate" & Chr(34) & ":" & Chr(34) & Format(pDt, "dd-MMM-yyyy") & Chr(34) & "}"
+            mStrBody = "{" & Chr(34) & "lSuppName" & Chr(34) & ":" & Chr(34) & gBranchName & Chr(34) & "," & Chr(34) & "lDate" & Chr(34) & ":" & Chr(34) & Format(pDt, "dd-MMM-yyyy") & Chr(34) & "}"
 
-            mStrResponse = methodRequest(mUrlWSGetItems, mUrl, "POST")
-            Dim hasError As Boolean = CheckStatusErr()
-            If hasError = True Then
+            mStrResponse = methodRequest(mUrlWSGetItems, mStrBody, "POST")
+            If CheckStatusErr() = True Then
                 CreateTextFile("Errlog_RETItem_" & mStatusCode.ToString & ".txt", mStrResponse)
                 Exit Sub
             End If
@@ -60,7 +58,7 @@ Partial Public Class FrmSync
             If Not mStrResponse Is Nothing And mjArr.Count > 0 And mStatusCode >= 200 And mStatusCode < 300 Then
 
                 BackgroundWorker1.ReportProgress(mjArr.Count)
-                Dim cItem As IList(Of DataMember.Items) = mjArr.ToObject(Of IList(Of DataMember.Items))
+                Dim cItemList As IList(Of DataMember.Items) = mjArr.ToObject(Of IList(Of DataMember.Items))
 
                 mjobj = Nothing
                 mjArr = Nothing
@@ -72,8 +70,8 @@ Partial Public Class FrmSync
                 End If
                 drT.Close()
 
-                For Each citems In cItem
-                    BackgroundWorker1.ReportProgress(100.0 / cItem.Count * vcnt)
+                For Each cItem In cItemList
+                    BackgroundWorker1.ReportProgress(100.0 / cItemList.Count * vcnt)
                     Try
                         If db.State = ConnectionState.Closed Then Connect()
 
@@ -81,18 +79,18 @@ Partial Public Class FrmSync
 
 
                         ' @p0 is the HO Code, @p1 on the fields in this order.
-                        Dim lValues() As Object = {citems.Code, citems.Name, citems.Compcode, citems.Compname, citems.Pack, citems.ChainUnit, citems.Expiry,
-                            citems.Generic, citems.Saltcode, citems.Scm1, citems.Scm2, citems.Saletype, citems.Status, citems.Vdt, citems.Box,
-                            citems.FDis, citems.FDisP, citems.TrimName, citems.PresReq, citems.VAT, citems.Margin, citems.MinQty, citems.MaxQty,
-                            citems.ItCase, citems.Pic, citems.TaxonMrp, citems.ScmPer, citems.VATonSrate, citems.UnitType, citems.DisContinue,
-                            citems.MfgBy, citems.MinGP, citems.LockScm, citems.FullName, citems.AbrvName, citems.UPCCode, citems.RackNo,
-                            citems.SBU, citems.LockBilling, citems.CompUPC, citems.ItemType, citems.UserID, citems.Name1, citems.Name2,
-                            citems.Name3, citems.Name4, citems.Name5, citems.Flag, citems.ItemGroup, citems.Substitute, citems.HSNCode,
-                            citems.IGST, citems.CGST, citems.SGST, citems.Strength, citems.Saltcode1, citems.Strength1, citems.Saltcode2,
-                            citems.Strength2, citems.Saltcode3, citems.Strength3, citems.Saltcode4, citems.Strength4, citems.Saltcode5,
-                            citems.Strength5, citems.MaxInvQty, citems.ScmFrom, citems.ScmTo, citems.CurrentScm, citems.ItemCat, citems.Barcode,
-                            citems.Prate, citems.Srate, citems.Wsrate, citems.Splrate, citems.Mrp, citems.TRate, citems.IWeight, citems.CostWFQ,
-                            citems.Costrate}
+                        Dim lValues() As Object = {cItem.Code, cItem.Name, cItem.Compcode, cItem.Compname, cItem.Pack, cItem.ChainUnit, cItem.Expiry,
+                            cItem.Generic, cItem.Saltcode, cItem.Scm1, cItem.Scm2, cItem.Saletype, cItem.Status, cItem.Vdt, cItem.Box,
+                            cItem.FDis, cItem.FDisP, cItem.TrimName, cItem.PresReq, cItem.VAT, cItem.Margin, cItem.MinQty, cItem.MaxQty,
+                            cItem.ItCase, cItem.Pic, cItem.TaxonMrp, cItem.ScmPer, cItem.VATonSrate, cItem.UnitType, cItem.DisContinue,
+                            cItem.MfgBy, cItem.MinGP, cItem.LockScm, cItem.FullName, cItem.AbrvName, cItem.UPCCode, cItem.RackNo,
+                            cItem.SBU, cItem.LockBilling, cItem.CompUPC, cItem.ItemType, cItem.UserID, cItem.Name1, cItem.Name2,
+                            cItem.Name3, cItem.Name4, cItem.Name5, cItem.Flag, cItem.ItemGroup, cItem.Substitute, cItem.HSNCode,
+                            cItem.IGST, cItem.CGST, cItem.SGST, cItem.Strength, cItem.Saltcode1, cItem.Strength1, cItem.Saltcode2,
+                            cItem.Strength2, cItem.Saltcode3, cItem.Strength3, cItem.Saltcode4, cItem.Strength4, cItem.Saltcode5,
+                            cItem.Strength5, cItem.MaxInvQty, cItem.ScmFrom, cItem.ScmTo, cItem.CurrentScm, cItem.ItemCat, cItem.Barcode,
+                            cItem.Prate, cItem.Srate, cItem.Wsrate, cItem.Splrate, cItem.Mrp, cItem.TRate, cItem.IWeight, cItem.CostWFQ,
+                            cItem.Costrate}
                         drT = NewCommand("select * from item with (nolock) where MatchedCodes=@p0", vTrans, lValues).ExecuteReader()
                         If drT.HasRows Then
                             mStrsql = "update item set Name = @p1" _
@@ -292,7 +290,7 @@ Partial Public Class FrmSync
         Dim drT As SqlDataReader
         Dim pDt As Date
         Dim mCode As String = ""
-        Dim mUrl As String
+        Dim mStrBody As String
 
         Dim cMaster As DataMember.Master
 
@@ -301,8 +299,7 @@ Partial Public Class FrmSync
         TimerAPI.Interval = mInterval
 
         Try
-            Dim check As Boolean = CheckForInternetConnection()
-            If check = False Then
+            If CheckForInternetConnection() = False Then
                 Exit Sub
             End If
 
@@ -321,11 +318,10 @@ Partial Public Class FrmSync
             drT.Close()
 
 
-            mUrl = "{" & Chr(34) & "lSuppName" & Chr(34) & ":" & Chr(34) & gBranchName & Chr(34) & "," & Chr(34) & "lDate" & Chr(34) & ":" & Chr(34) & Format(pDt, "dd-MMM-yyyy") & Chr(34) & "," & Chr(34) & "lSlcd" & Chr(34) & ":" & Chr(34) & mCode & Chr(34) & "}"
+            mStrBody = "{" & Chr(34) & "lSuppName" & Chr(34) & ":" & Chr(34) & gBranchName & Chr(34) & "," & Chr(34) & "lDate" & Chr(34) & ":" & Chr(34) & Format(pDt, "dd-MMM-yyyy") & Chr(34) & "," & Chr(34) & "lSlcd" & Chr(34) & ":" & Chr(34) & mCode & Chr(34) & "}"
 
-            mStrResponse = methodRequest(mUrlWSGetMaster, mUrl, "POST")
-            Dim hasError As Boolean = CheckStatusErr()
-            If hasError = True Then
+            mStrResponse = methodRequest(mUrlWSGetMaster, mStrBody, "POST")
+            If CheckStatusErr() = True Then
                 CreateTextFile("Errlog_RETMaster_" & mStatusCode.ToString & ".txt", mStrResponse)
                 Exit Sub
             End If

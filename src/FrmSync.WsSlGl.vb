@@ -6,7 +6,6 @@ Partial Public Class FrmSync
 #Region "    W  S    -- A P I   Account Slcd GL Master"
     Private Sub WS_GetSL_GL()
         Dim lFailed As Boolean
-        Dim pCnt As Integer = 0
         Dim mExCnt = 1
 
         Dim mGrpCode As Integer

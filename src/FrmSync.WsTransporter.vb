@@ -20,7 +20,6 @@ Partial Public Class FrmSync
         Dim mMasterType As String
         Dim i As Integer
         Dim l_row As Long
-        Dim dt As New DataTable
         Dim mDr As SqlDataReader
         Dim cmd As SqlCommand
 
