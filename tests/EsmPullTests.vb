@@ -1,6 +1,6 @@
 Imports Newtonsoft.Json.Linq
 
-' ESM member pull (design job 10): ESMDetail.txt's code matched against ModuleName ESMEMBER,
+' ESM member pull: ESMDetail.txt's code matched against ModuleName ESMEMBER,
 ' control.AdminPanelCode above 10, then accounts, extras, groups, users, security and levels.
 Public Class EsmPullTests
     Private Const AcmBlanks As String = "TrimName GroupCode Type Status Address Address1 Address2 Telephone Telephone1 Email Add_Tsr DLNO DLNO1 LSTNO TIN Aday Bday Wr DisOnexcise Bank Branch ContactPerson1 ContactPerson2 Contact1Mobile Contact2Mobile PAN CrLimit Schemetype Flag TaxRetInv VatOnBrExp ScmDec DisAfterHScm VisitDays BeRateOn Stocktrf SalePur InvFormat ScmAfterDis SaleBrExpMsg MaxLimitOn Dori Wrtype Lorc Dis Discharge SRRepl AbrvName IFSC StateCode UserId TrfAc OneMgCode"

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Inter-branch exchange (design job 9): internal orders through the HO store, unit master,
+''' Inter-branch exchange: internal orders through the HO store, unit master,
 ''' STND and IO recon, list of pending items. The branch is outside the HO pull list and has
 ''' no ESWEBITEMSYNC row, so only the exchange runs.
 ''' </summary>

@@ -1,6 +1,6 @@
 Imports Newtonsoft.Json.Linq
 
-''' <summary>Job 5, the HO branch pull (branch TorteNex), and the rules its ten parts rest on.</summary>
+''' <summary>The HO branch pull (branch TorteNex), and the rules its ten parts rest on.</summary>
 Public Class HoBranchPullTests
     Private Shared ReadOnly TodayText As String = Date.Today.ToString("yyyy-MM-dd")
 

@@ -1,7 +1,7 @@
 ''' <summary>
-''' Sync run over several branch databases (design job 4): each database of ServerDetail.txt
+''' Sync run over several branch databases: each database of ServerDetail.txt
 ''' is synced in turn, on every run, with values of its own. What each pass did is seen through
-''' the internal orders it uploads (job 9).
+''' the internal orders it uploads.
 ''' </summary>
 Public Class SyncRunTests
     Private Const Branch As String = "SyncRunner"
