@@ -95,7 +95,7 @@ Partial Public Class FrmSync
                     cntr = cntr + 1
                     If db.State = ConnectionState.Open And cntr > 2 Then
                         db.Close()
-                        gDBaseName = pDbName.ToString
+                        gDBaseName = pDbName
                     End If
                     ' Each database's pass starts from its own values, so none carries into
                     ' the next when that database lacks the row.
@@ -181,7 +181,7 @@ Partial Public Class FrmSync
                         dr1.Close()
                         ' The ESM account and group pulls run only when the admin panel code is
                         ' above 10.
-                        If CInt(gAdminPanelCode) > 10 Then
+                        If gAdminPanelCode > 10 Then
                             ESM_GetAcm()
                             ESM_GetAcmExtra()
                             ESM_GetGroupMst()

@@ -87,10 +87,10 @@ Partial Public Class FrmSync
                             mCmd = New SqlCommand(mStrsql, db, mLocTrans)
                             mCmd.Parameters.AddWithValue("@Code", mGrpcode)
                         End If
-                        mCmd.Parameters.AddWithValue("@Name", Convert.ToString(obj.Name))
-                        mCmd.Parameters.AddWithValue("@TrimName", Convert.ToString(obj.TrimName))
+                        mCmd.Parameters.AddWithValue("@Name", obj.Name)
+                        mCmd.Parameters.AddWithValue("@TrimName", obj.TrimName)
                         mCmd.Parameters.AddWithValue("@Under", obj.Under)
-                        mCmd.Parameters.AddWithValue("@Altercode", Convert.ToString(obj.Altercode))
+                        mCmd.Parameters.AddWithValue("@Altercode", obj.Altercode)
                         Dr.Close()
 
                         mCmd.ExecuteNonQuery()
@@ -159,7 +159,7 @@ Partial Public Class FrmSync
                         ' CustCat takes the local code of the CC master matching CCAltercode, or 0
                         ' when CCAltercode is empty or unknown, as GetAcmExtra does.
                         mCustcat = 0
-                        If Convert.ToString(obj.CCAltercode) <> "" Then
+                        If obj.CCAltercode <> "" Then
                             mCustcat = GetAcmLookup("select code from master with (nolock) where altercode=@p0 and slcd = 'CC'", mLocTrans, obj.CCAltercode)
                         End If
                         ' Settings are applied only when a local Acm row matches both HoCode and
@@ -167,7 +167,7 @@ Partial Public Class FrmSync
                         ' code.
                         Dim mSelCmd As New SqlCommand("select * from Acm with (nolock) where HoCode=@HoCode and slcd=@Slcd", db, mLocTrans)
                         mSelCmd.Parameters.AddWithValue("@HoCode", Convert.ToString(obj.Code))
-                        mSelCmd.Parameters.AddWithValue("@Slcd", Convert.ToString(obj.Slcd))
+                        mSelCmd.Parameters.AddWithValue("@Slcd", obj.Slcd)
                         Dr = mSelCmd.ExecuteReader()
                         Dim mCmd As SqlCommand = Nothing
                         If Dr.HasRows Then
@@ -178,14 +178,14 @@ Partial Public Class FrmSync
                             & " where code = @Code"
                             mCmd = New SqlCommand(mStrsql, db, mLocTrans)
                             mCmd.Parameters.AddWithValue("@Cnsettlement", obj.Cnsettlement)
-                            mCmd.Parameters.AddWithValue("@NarcoLicence", Convert.ToString(obj.NarcoLicence))
+                            mCmd.Parameters.AddWithValue("@NarcoLicence", obj.NarcoLicence)
                             mCmd.Parameters.AddWithValue("@ShortExpMonth", obj.ShortExpMonth)
                             mCmd.Parameters.AddWithValue("@CustCat", mCustcat)
-                            mCmd.Parameters.AddWithValue("@MICRCode", Convert.ToString(obj.MICRCode))
+                            mCmd.Parameters.AddWithValue("@MICRCode", obj.MICRCode)
                             mCmd.Parameters.AddWithValue("@BankChg", obj.BankChg)
                             mCmd.Parameters.AddWithValue("@PIN", obj.PIN)
                             mCmd.Parameters.AddWithValue("@ReOrderDays", obj.ReOrderDays)
-                            mCmd.Parameters.AddWithValue("@GSTtype", Convert.ToString(obj.GSTType))
+                            mCmd.Parameters.AddWithValue("@GSTtype", obj.GSTType)
                             mCmd.Parameters.AddWithValue("@Code", Dr("code"))
                         End If
                         Dr.Close()
