@@ -68,11 +68,13 @@ Partial Public Class FrmSync
             If db.State = ConnectionState.Closed Then Connect()
             tnx = db.BeginTransaction
             ' @p0 is the Altercode, @p1 on the fields in this order.
-            Dim lValues() As Object = {lCompany.Altercode, lCompany.Name, lCompany.Shortname, lCompany.Address, lCompany.Address1, lCompany.Address2, lCompany.Telephone, lCompany.Telephone1,
-                lCompany.Ptax, lCompany.Psc, lCompany.ContactPerson1, lCompany.ContactPerson2, lCompany.Contact1Mobile, lCompany.Contact2Mobile, lCompany.Email, lCompany.Status, lCompany.Expiry,
-                lCompany.Dori, lCompany.Generic, lCompany.SCDis, lCompany.Ssc, lCompany.Stax, lCompany.Addsc, lCompany.TrimName, lCompany.InvPrintOrder, lCompany.FDisP, lCompany.VAT, lCompany.Inclusive,
-                lCompany.SaleDisOnTR, lCompany.SeriesLock, lCompany.BrExpLock, lCompany.MTag, lCompany.MinGP, lCompany.RateDiffCNdt, lCompany.PwdProtect, lCompany.LockAIOCD, lCompany.LockIMS,
-                lCompany.Dis, lCompany.DisFM, lCompany.CompGroup, lCompany.LockBilling, lCompany.Gdn, lCompany.Website, lCompany.MailSchedule, lCompany.DivWiseMail, lCompany.SyncIdMod,
+            Dim lValues() As Object = {lCompany.Altercode, lCompany.Name, lCompany.Shortname, lCompany.Address, lCompany.Address1, lCompany.Address2,
+                lCompany.Telephone, lCompany.Telephone1, lCompany.Ptax, lCompany.Psc, lCompany.ContactPerson1, lCompany.ContactPerson2,
+                lCompany.Contact1Mobile, lCompany.Contact2Mobile, lCompany.Email, lCompany.Status, lCompany.Expiry, lCompany.Dori, lCompany.Generic,
+                lCompany.SCDis, lCompany.Ssc, lCompany.Stax, lCompany.Addsc, lCompany.TrimName, lCompany.InvPrintOrder, lCompany.FDisP, lCompany.VAT,
+                lCompany.Inclusive, lCompany.SaleDisOnTR, lCompany.SeriesLock, lCompany.BrExpLock, lCompany.MTag, lCompany.MinGP,
+                lCompany.RateDiffCNdt, lCompany.PwdProtect, lCompany.LockAIOCD, lCompany.LockIMS, lCompany.Dis, lCompany.DisFM, lCompany.CompGroup,
+                lCompany.LockBilling, lCompany.Gdn, lCompany.Website, lCompany.MailSchedule, lCompany.DivWiseMail, lCompany.SyncIdMod,
                 lCompany.BoxConv, lCompany.MaxDueLimit, lCompany.SyncNo, lCompany.MinPurMargin, lCompany.Flag, lCompany.SyncTag}
             dr = NewCommand("select * from company with (nolock) where Altercode=@p0", tnx, lValues).ExecuteReader()
             If dr.HasRows Then
